@@ -101,6 +101,11 @@ Friend Class ClientConnection
 
     Protected Sub StreamReaderRead()
         Try
+            ' The server adds its LineReceived handler after this thread has started. Reading waits
+            ' for it, so a message sent at once after connecting is not raised to no one.
+            Do While LineReceivedEvent Is Nothing And Not gShutDown
+                Threading.Thread.Sleep(10)
+            Loop
 
             While Not gShutDown And MyTCPClient.Connected
 

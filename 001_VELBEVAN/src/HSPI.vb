@@ -49,7 +49,7 @@ Public Class HSPI
             MsgBox("Unable to access HS interface", MsgBoxStyle.Critical)
             Exit Sub
         End If
-        HSCulture = New Globalization.CultureInfo(hs.LCID)
+        HSCulture = New System.Globalization.CultureInfo(CInt(hs.LCID))
         InterfaceVersion = hs.InterfaceVersion
     End Sub
 
@@ -698,13 +698,13 @@ Public Class HSPI
                 Dim dest As String = ""
 
                 ' The client field holds the text shown in the chooser, "Y on X" for a list entry
-                ' "X:Y". Replacing " on " gives "Y:X", the order this action passes on. "All
-                ' clients" in any letter case leaves dest empty.
+                ' "X:Y". Turning it round at " on " gives "X:Y", the panel's Name that ClientAction
+                ' compares with. "All clients" in any letter case leaves dest empty.
                 If parseVals(3).ToLower <> "all clients" Then
                     dest = parseVals(3)
                     ' We know that it is in the form of "(device name) on (Client Name)".  I need to put it into "(Client Name):(Device Name)"
                     If dest.ToLower.Contains(" on ") Then
-                        dest = Replace(dest, " on ", ":", , , CompareMethod.Binary).Trim
+                        dest = System.Text.RegularExpressions.Regex.Replace(dest, "^(.*?) on (.*)$", "$2:$1").Trim
                     Else
                         WriteDebug("HSTouch Server Error", "A broadcast designated to a specific client has an apparently invalid client name: " & parseVals(3))
                         Exit Sub
@@ -719,7 +719,7 @@ Public Class HSPI
                     dest = parseVals(3)
                     ' We know that it is in the form of "(device name) on (Client Name)".  I need to put it into "(Client Name):(Device Name)"
                     If dest.ToLower.Contains(" on ") Then
-                        dest = Replace(dest, " on ", ":", , , CompareMethod.Binary).Trim
+                        dest = System.Text.RegularExpressions.Regex.Replace(dest, "^(.*?) on (.*)$", "$2:$1").Trim
                     Else
                         WriteDebug("HSTouch Server Error", "A broadcast designated to a specific client has an apparently invalid client name: " & parseVals(3))
                         Exit Sub
@@ -734,7 +734,7 @@ Public Class HSPI
                     dest = parseVals(3)
                     ' We know that it is in the form of "(device name) on (Client Name)".  I need to put it into "(Client Name):(Device Name)"
                     If dest.ToLower.Contains(" on ") Then
-                        dest = Replace(dest, " on ", ":", , , CompareMethod.Binary).Trim
+                        dest = System.Text.RegularExpressions.Regex.Replace(dest, "^(.*?) on (.*)$", "$2:$1").Trim
                     Else
                         WriteDebug("HSTouch Server Error", "A broadcast designated to a specific client has an apparently invalid client name: " & parseVals(3))
                         Exit Sub
@@ -774,7 +774,7 @@ Public Class HSPI
                     dest = parseVals(3)
                     ' We know that it is in the form of "(device name) on (Client Name)".  I need to put it into "(Client Name):(Device Name)"
                     If dest.ToLower.Contains(" on ") Then
-                        dest = Replace(dest, " on ", ":", , , CompareMethod.Binary).Trim
+                        dest = System.Text.RegularExpressions.Regex.Replace(dest, "^(.*?) on (.*)$", "$2:$1").Trim
                     Else
                         WriteDebug("HSTouch Server Error", "A broadcast designated to a specific client has an apparently invalid client name: " & parseVals(3))
                         Exit Sub

@@ -80,6 +80,8 @@ Partial Friend Class HSTServer
                                         OtherCommand_AuthenticateENC(c)
                                     Case "debugcomm"
                                         OtherCommand_DebugComm(c)
+                                    Case "debughost"
+                                        OtherCommand_DebugHost(c)
                                     Case "null"
                                         OtherCommand_Null(c)
                                     Case "versions"
@@ -139,7 +141,7 @@ Partial Friend Class HSTServer
 120:
                                             End Select
                                         Else
-                                            c.sender.SendData(c.id & "|Unauthorized")
+                                            c.sender.SendData(c.id & "|Unauthorized" & Chr(2))
                                             WriteDebug("HSTouch Server ERROR", c.sender.Name & " command refused.  Client is not logged in.")
                                         End If
                                 End Select

@@ -193,6 +193,117 @@ Partial Class HSTServer
 
 
     ''' <summary>
+    ''' The player that parms "plug|player|…" names, found as PlayerStatus finds it. False when
+    ''' there is none, after the ERROR reply has gone out.
+    ''' </summary>
+    Private Function GetMusicPlayer(ByRef Command_Args As Command_Data, ByRef Music As clsMusicAPIHold) As Boolean
+        Command_Args.dataArray = Split(Command_Args.parms, "|")
+        Call GetMusicAPI(Command_Args.dataArray, Command_Args.sender, Command_Args.id, Music)
+        If Music Is Nothing OrElse Music.API Is Nothing Then
+            Command_Args.sender.SendData(Command_Args.id & "|ERROR" & Chr(2))
+            Return False
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' parms "plug|player|command": the player carries out a player_control_values number.
+    ''' </summary>
+    Protected Sub MusicCommand_PlayerCommand(ByVal Command_Args As Command_Data)
+        Dim Music As clsMusicAPIHold = Nothing
+        If Not GetMusicPlayer(Command_Args, Music) Then Exit Sub
+        Try
+            Music.API.PlayerControl(CType(GetStringNumber(Command_Args.dataArray(2)), player_control_values))
+        Catch ex As Exception
+            WriteDebug("HSTouch Server Warning", "Could not execute remote command PlayerCommand: " & ex.Message)
+            Command_Args.sender.SendData(Command_Args.id & "|ERROR" & Chr(2))
+            Exit Sub
+        End Try
+        ReplySuccess(Command_Args)
+    End Sub
+
+    ''' <summary>
+    ''' parms "plug|player|selection|artist|album|track|genre|playlist|url": the player plays what
+    ''' the player_selections value picks out of the fields after it.
+    ''' </summary>
+    Protected Sub MusicCommand_PlayerPlay(ByVal Command_Args As Command_Data)
+        Dim Music As clsMusicAPIHold = Nothing
+        If Not GetMusicPlayer(Command_Args, Music) Then Exit Sub
+        Dim f() As String = Command_Args.dataArray
+        ReDim Preserve f(8)
+        Try
+            Music.API.PlaySelection(CType(GetStringNumber(f(2)), player_selections), f(3), f(4), f(5), f(6), f(7), f(8))
+        Catch ex As Exception
+            WriteDebug("HSTouch Server Warning", "Could not execute remote command PlayerPlay: " & ex.Message)
+            Command_Args.sender.SendData(Command_Args.id & "|ERROR" & Chr(2))
+            Exit Sub
+        End Try
+        ReplySuccess(Command_Args)
+    End Sub
+
+    ''' <summary>
+    ''' parms "plug|player|index": plays that entry of the current playlist, the number its pages
+    ''' carry last.
+    ''' </summary>
+    Protected Sub MusicCommand_PlayerPlayList(ByVal Command_Args As Command_Data)
+        Dim Music As clsMusicAPIHold = Nothing
+        If Not GetMusicPlayer(Command_Args, Music) Then Exit Sub
+        Try
+            Dim index As Integer = GetStringNumber(Command_Args.dataArray(2))
+            Music.Set_Index_CurrentPlaylist = index
+            Music.API.PlayPlaylistIndex(index)
+        Catch ex As Exception
+            WriteDebug("HSTouch Server Warning", "Could not execute remote command PlayerPlayList: " & ex.Message)
+            Command_Args.sender.SendData(Command_Args.id & "|ERROR" & Chr(2))
+            Exit Sub
+        End Try
+        ReplySuccess(Command_Args)
+    End Sub
+
+    ''' <summary>
+    ''' parms "plug|player|list|direction|index". List "current" gives a page of the current
+    ''' playlist from index on (back from it when direction is negative; the current entry when no
+    ''' index is given); artists, albums, tracks, genres and playlists give that list of the player's
+    ''' library, sorted. Entries are joined by Chr(3).
+    ''' </summary>
+    Protected Sub MusicCommand_PlayerGetList(ByVal Command_Args As Command_Data)
+        Dim Music As clsMusicAPIHold = Nothing
+        Dim List() As String = Nothing
+        If Not GetMusicPlayer(Command_Args, Music) Then Exit Sub
+        Dim f() As String = Command_Args.dataArray
+        ReDim Preserve f(4)
+        Try
+            Select Case LCase(f(2))
+                Case "current"
+                    List = Music.Get_CurrentPlaylist(Val(f(3)), GetStringNumber(f(4)))
+                Case "artists"
+                    Music.Set_Artists = SortArray(Music.API.GetArtists())
+                    List = Music.Get_Artists()
+                Case "albums"
+                    Music.Set_Albums = SortArray(Music.API.GetAlbums())
+                    List = Music.Get_Albums()
+                Case "tracks"
+                    Music.Set_Tracks = SortArray(Music.API.GetTracks())
+                    List = Music.Get_Tracks()
+                Case "genres"
+                    Music.Set_Genre = SortArray(Music.API.GetGenres())
+                    List = Music.Get_Genre()
+                Case "playlists"
+                    Music.Set_Playlists = SortArray(Music.API.GetPlaylists())
+                    List = Music.Get_Playlists()
+                Case Else
+                    Throw New ArgumentException("Unknown list " & f(2))
+            End Select
+        Catch ex As Exception
+            WriteDebug("HSTouch Server Warning", "Could not execute remote command PlayerGetList: " & ex.Message)
+            Command_Args.sender.SendData(Command_Args.id & "|ERROR" & Chr(2))
+            Exit Sub
+        End Try
+        If List Is Nothing Then List = New String() {}
+        Command_Args.sender.SendData(Command_Args.id & "|" & Join(List, Chr(3)) & Chr(2))
+    End Sub
+
+    ''' <summary>
     ''' A short form of the status reply with only two fields: duration, then comment with pipes
     ''' replaced.
     ''' </summary>

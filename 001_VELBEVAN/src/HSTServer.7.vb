@@ -491,6 +491,8 @@ SendImage:
                 End If
 
 
+                ' Native image code (New Bitmap, Save) needs the path in this platform's own form.
+                sFileName = IO.Path.GetFullPath(sFileName)
                 If IsInsideFolder(HTMLPublic.gEXEPath & "\html", sFileName) AndAlso IO.File.Exists(sFileName) Then
 
                     ' resize the image if needed here

@@ -13,6 +13,7 @@ Partial Friend Class HSTServer
     Private WithEvents AuthTimer As New System.Timers.Timer
     Protected EventQueue As Queue = Queue.Synchronized(New Queue)
     Protected EventThread As Thread
+    Protected EventTrigger As New AutoResetEvent(False)
     Public Const MAX_CONNECTIONS As Integer = 5
     Protected UnlimitedConnections As Boolean = False
 
@@ -50,7 +51,7 @@ Partial Friend Class HSTServer
         ByVal sender As Object, _
         ByVal e As System.Timers.ElapsedEventArgs) _
     Handles AuthTimer.Elapsed
-
+        CheckClientsAuthorized()
     End Sub
 
     Public Sub CheckClientsAuthorized()
@@ -99,6 +100,15 @@ Partial Friend Class HSTServer
         HandleRcvCommandQThread.Name = "Received Command Processing Thread"
         HandleRcvCommandQThread.CurrentCulture = HSCulture
         HandleRcvCommandQThread.Start()
+
+        EventThread = New Thread(New ThreadStart(AddressOf HandleEventQueue))
+        EventThread.Name = "Host Event Processing Thread"
+        EventThread.CurrentCulture = HSCulture
+        EventThread.IsBackground = True
+        EventThread.Start()
+
+        AuthTimer.Interval = 5000
+        AuthTimer.Start()
 
         ThermostatUpdateTimer.Interval = 15000
         ThermostatUpdateTimer.Start()
@@ -390,6 +400,85 @@ Dialog_Check_Connection_Start:
         ' commands are waiting.
         RcvCommandQ.Enqueue(Command_Args)
         RcvCommandTrigger.Set()
+    End Sub
+
+    ''' <summary>
+    ''' One received message and the fields its handler fills in. It is a Structure, so every
+    ''' message that ProcessReceivedMessage raises from one variable is queued as its own copy.
+    ''' </summary>
+    Friend Structure Command_Data
+        Public sender As ClientConnection
+        Public data As String
+        Public RawData As Byte()
+        Public cmd_type As String
+        Public cmd As String
+        Public id As String
+        Public parms As String
+        Public ldata As String
+        Public dataArray() As String
+        Public parts() As String
+        Public sRet As String
+        Public dv As Object
+        Public ev As Object
+    End Structure
+
+    ''' <summary>
+    ''' What CLIENTACTION tells a panel to do; the name itself is sent.
+    ''' </summary>
+    Friend Enum Actions
+        Control_Activate = 1
+        Control_DeActivate = 2
+        Control_Set_URL_Norm = 3
+        Screen_Show_Only = 4
+        Screen_Show_Also = 5
+    End Enum
+
+    ''' <summary>
+    ''' Host events are queued here and told to the panels on EventThread, so the host is not held up.
+    ''' parms(0) is the event type; for a device event parms(1) is the device's ref.
+    ''' </summary>
+    Friend Sub HSEventReal(ByVal parms() As Object)
+        EventQueue.Enqueue(parms)
+        EventTrigger.Set()
+    End Sub
+
+    Protected Sub HandleEventQueue()
+        While Not gShutDown
+            EventTrigger.WaitOne()
+            While EventQueue.Count > 0
+                Try
+                    HandleEvent(EventQueue.Dequeue())
+                Catch ex As Exception
+                    WriteDebug("HSTouch Server Error", "Exception in HandleEventQueue: " & ex.Message)
+                End Try
+            End While
+        End While
+    End Sub
+
+    Protected Sub HandleEvent(ByVal parms() As Object)
+        Dim sData As String = ""
+        Select Case CInt(parms(0))
+            Case EV_TYPE_STATUS_CHANGE, EV_TYPE_VALUE_CHANGE, EV_TYPE_STRING_CHANGE
+                ' The device's record as getdevicecapistatusall sends it: ref ETX status ETX image.
+                Dim Status As Object = hs.CAPIGetStatus(CInt(parms(1)))
+                sData = parms(1).ToString & vbETX & System.Web.HttpUtility.HtmlDecode(Status.Status) & vbETX & Status.ImageFile
+                ' One change can raise several event types; the panels hear of it once.
+                If sData = LastDeviceChangeData Then Exit Sub
+                LastDeviceChangeData = sData
+                SendToClients("DEVICECHANGE|" & sData & vbSTX)
+            Case EV_TYPE_CONFIG_CHANGE, EV_TYPE_CALLER_ID
+                For i As Integer = 1 To UBound(parms)
+                    If i > 1 Then sData &= vbETX
+                    sData &= parms(i)
+                Next
+                SendToClients(IIf(CInt(parms(0)) = EV_TYPE_CALLER_ID, "CALLERID|", "CONFIGCHANGE|") & sData & vbSTX)
+            Case EV_TYPE_GENERIC
+                ' Raised by a music plug-in: parms(1) its name, parms(2) and parms(3) the player's
+                ' instance number and name, parms(4) what changed.
+                If MusicAPIs.Count = 0 Then Get_Music_Plugs()
+                Dim MAPI As clsMusicAPIHold = GetMusicAPIFromPlug(CInt(parms(2)), parms(3))
+                If Not MAPI Is Nothing Then MAPI.SomethingChanged(CInt(parms(4)))
+        End Select
     End Sub
 
 

@@ -32,7 +32,7 @@ Module Module1
 
     Public DeviceChangeCheck As New SortedList
 
-    Public HSCulture As Globalization.CultureInfo
+    Public HSCulture As System.Globalization.CultureInfo
 
     Public Const ALL_UNITS_OFF As Short = 0
     Public Const ALL_LIGHTS_ON As Short = 1
@@ -1226,7 +1226,7 @@ Module Module1
                 strTmp = ""
             End Try
             If strTmp Is Nothing Then strTmp = ""
-            If strTmp.Trim <> "" Then
+            If strTmp.Trim = "" Then
                 Try
                     strTmp = MusicAPIHold.API.CurrentStreamTitle
                 Catch ex As Exception
@@ -1245,7 +1245,7 @@ Module Module1
             End If
 
             Try
-                ListHolder = MusicAPIHold.API.GetCurrentPlaylist
+                ListHolder = ToTrackList(MusicAPIHold.API.GetCurrentPlaylist)
             Catch ex As Exception
                 ListHolder = Nothing
             End Try
@@ -1259,7 +1259,7 @@ Module Module1
             End Try
 
             Try
-                listIndex = MusicAPIHold.SizeOf_CurrentPlaylist()
+                listIndex = MusicAPIHold.SizeOf_CurrentPlaylist() - 1
             Catch ex As Exception
                 listIndex = -1
             End Try
@@ -1310,6 +1310,19 @@ Module Module1
             End If
 
         End Sub
+
+        ''' <summary>
+        ''' The player's playlist as the project's own track_desc(). Each entry's name, artist, album
+        ''' and length are read late-bound, so a player may hand back a track type of its own.
+        ''' </summary>
+        Private Function ToTrackList(ByVal List As Object) As track_desc()
+            If List Is Nothing OrElse TypeOf List Is track_desc() Then Return List
+            Dim Tracks As New List(Of track_desc)
+            For Each Item As Object In List
+                Tracks.Add(New track_desc With {.name = Item.name, .artist = Item.artist, .album = Item.album, .length = Item.length})
+            Next
+            Return Tracks.ToArray
+        End Function
 
     End Class
 

@@ -4,7 +4,6 @@ Imports Scheduler
 Imports System.Web
 
 Partial Class HSTServer
-  Inherits ClientConnectionHandler
 
 #Region "Commands"
   Protected Sub EventCommand_GetAllEvents(ByVal Command_Args As Command_Data)
