@@ -52,6 +52,7 @@ Public Class HostTests
             End Using
             ' The companion plug-in registered its own page.
             Assert.Contains("Nothing to configure for this plug-in.", host.Run("page HSTouchAndroid_config"))
+            Assert.Equal("", host.Run("post HSTouchAndroid_config x=1").Trim)
         End Using
     End Sub
 End Class

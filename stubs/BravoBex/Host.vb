@@ -95,7 +95,7 @@ Public Class Enumerator
 End Class
 
 Public Class Host
-    Public ReadOnly AppPath As String
+    Private ReadOnly AppPath As String
     Public AppStarting As Boolean = True
     Private ReadOnly Loaded As New List(Of Object)
     Private ReadOnly Pages As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
