@@ -135,7 +135,7 @@ Public Class Host
         Return From l In File.ReadAllLines(Path.Combine(AppPath, name)) Where l.Trim <> "" AndAlso Not l.StartsWith("#") Select (l & StrDup(11, vbTab)).Split(vbTab)
     End Function
 
-    Public Sub Start()
+    Friend Sub Start()
         Dim cb As New Callback(Me)
         For Each pi As Object In New Object() {New VELBEVAN.HSPI, New VELBEVAN_ANDROID.HSPI, New ThermostatPlugin, New MusicPlugin}
             Loaded.Add(pi)
@@ -455,7 +455,7 @@ Public Class Host
     ''' One command a line; the result is printed and then "[done command]". Fields are separated
     ''' by "|" (in an action string they stand for Chr(2)).
     ''' </summary>
-    Public Sub CommandLoop()
+    Friend Sub CommandLoop()
         Do
             Dim line As String = Console.ReadLine()
             If line Is Nothing Then line = "quit"
