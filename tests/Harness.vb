@@ -282,5 +282,5 @@ Public Class SharedHost
 End Class
 
 Public Module Protocol
-    Public ReadOnly ETX As String = ChrW(3), EOT As String = ChrW(4), ENQ As String = ChrW(5), ACK As String = ChrW(6), BEL As String = ChrW(7)
+    Public ReadOnly ETX As String = ChrW(3), EOT As String = ChrW(4), ENQ As String = ChrW(5), ACK As String = ChrW(6)
 End Module

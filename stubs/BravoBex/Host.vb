@@ -401,7 +401,7 @@ Public Class Host
         If ev Is Nothing Then Return 0
         ev.last_trigger_time = Now
         For Each action As String In ev.Actions
-            Loaded.First(Function(pi) pi.Name = Split(action, ChrW(2))(0)).TriggerAction(action)
+            ActionPlugin(action).TriggerAction(action)
         Next
         Return 1
     End Function
