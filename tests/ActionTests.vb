@@ -37,7 +37,9 @@ Public Class ActionTests
 
     <Fact>
     Public Sub AllClientsReachesEveryPanelAndBadMessagesAreRefused()
-        Using a As New Panel(Host.Port, "Den:AllA:2:1.0:1"), b As New Panel(Host.Port, "Den:AllB:2:1.0:1")
+        Using a As New Panel(Host.Port, "Den:AllA:2:1.0:1"), b As New Panel(Host.Port, "Kitchen")
+            Dim ui As String = Host.Run("actionui " & Server & "Display a Screen by itself")
+            Assert.Contains(vbTab & "Kitchen", ui)
             Host.Run("setaction 1 " & Server & "Simulate a Press of an Element|All Clients|Main:Bell|")
             Host.Run("runevent 1")
             Assert.NotNull(a.WaitFor(Function(m) m = "CLIENTACTION|Control_Activate|Main:Bell|"))

@@ -110,11 +110,15 @@ Public Class ClockTests
     Public Sub AMusicPluginThatRaisesGenericEventsIsHeardAtOnce()
         Using host As HostProcess = New HostProcess("settings.ini:RaisesGenericCallbacks=True").Started(), p As Panel = New Panel(host.Port, "Den:Notify:2:1.0:1").Login()
             Assert.StartsWith("1|2|", p.Cmd("musiccount"))
+            Assert.Equal("", p.Cmd("playergetlist|1|1|current||0"))
             Assert.Equal("OK", p.Cmd("playerplay|1|1|10||||Rock"))
             Assert.NotNull(p.WaitFor("MUSICCHANGE|Stand-in Music|1|3", 1))
             Assert.NotNull(p.WaitFor("MUSICCHANGE|Stand-in Music|1|1", 1))
             Assert.Equal("OK", p.Cmd("playercommand|1|1|3"))
             Assert.NotNull(p.WaitFor("MUSICCHANGE|Stand-in Music|1|2", 1))
+            Assert.Equal("OK", p.Cmd("playerplaylist|1|1|1"))
+            Assert.Equal("Dust", Split(p.Cmd("playerstatus|1|1"), "|")(3))
+            Assert.StartsWith("Highway" & ENQ, p.Cmd("playergetlist|1|1|current||0"))
         End Using
     End Sub
 End Class

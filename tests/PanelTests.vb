@@ -75,6 +75,9 @@ Public Class PanelTests
             Assert.Equal("error16", a.Cmd("loadconfig|Nobody|cfg"))
             Assert.Equal("error17", a.Cmd("message|Hi|30|Nobody"))
             Assert.Equal("error18", a.Cmd("restartclient|Nobody"))
+            Assert.Equal("ok19", a.Cmd("message|Fire drill|0:01:00|BROADCAST"))
+            Assert.NotNull(a.WaitFor(Function(m) m = "BROADCAST|Fire drill|0:01:00|"))
+            Assert.NotNull(b.WaitFor(Function(m) m = "BROADCAST|Fire drill|0:01:00|"))
         End Using
     End Sub
 
@@ -110,7 +113,9 @@ Public Class PanelTests
         Using p As New Panel(Host.Port, "Den:Auto:2:1.0:1")
             Dim config As XDocument = XDocument.Parse(p.Cmd("autoconfig|Neon Blue Small|de|320|240"))
             Dim xsi As XNamespace = "http://www.w3.org/2001/XMLSchema-instance"
-            Assert.Equal({"Main", "Devices", "Events"}, config.Root.Elements.Where(Function(e) e.Attribute(xsi + "type").Value = "Screen").Select(Function(e) e.Element("Name").Value))
+            Dim screens = Function(c As XDocument) c.Root.Elements.Where(Function(e) e.Attribute(xsi + "type").Value = "Screen").Select(Function(e) e.Element("Name").Value)
+            Assert.Equal({"Main", "Devices", "Events"}, screens(config))
+            Assert.Equal({"Main", "Devices", "Music"}, screens(XDocument.Parse(p.Cmd("autoconfig|Neon Blue Small|dm|640|480"))))
             Assert.Equal({"38", "160"}, config.Descendants("Left").Select(Function(e) e.Value))
             Assert.Equal({"180", "180"}, config.Descendants("Height").Skip(2).Select(Function(e) e.Value))
         End Using

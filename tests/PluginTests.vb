@@ -53,9 +53,14 @@ Public Class PluginTests
             Assert.Equal("Last Call", Split(p.Cmd("playerstatus|1|2"), "|")(3))
             Assert.Equal("Last Call" & ENQ & "Blue Trio" & ENQ & "Night Songs" & ENQ & "2:55" & ENQ & "2", Split(p.Cmd("playergetlist|1|2|current|-1"), ETX)(2))
             Assert.Equal("Amber Road" & ETX & "Blue Trio" & ETX & "Cello Club", p.Cmd("playergetlist|1|2|artists"))
-            Assert.Equal("Evening" & ETX & "Travel", p.Cmd("playergetlist|1|2|playlists"))
-            Assert.Equal("OK", p.Cmd("playerplay|1|2|8|||||Travel"))
+            Assert.Equal("Drive" & ETX & "Evening", p.Cmd("playergetlist|1|2|playlists"))
+            Assert.Equal("OK", p.Cmd("playerplay|1|2|8|||||Drive"))
             Assert.Equal("Late Train", Split(p.Cmd("playerstatus|1|2"), "|")(3))
+            ' The current playlist is read from the player, whole, as it is now.
+            Assert.Equal("OK", p.Cmd("playerplay|1|2|1|||Prelude"))
+            Assert.Equal("Prelude" & ENQ & "Cello Club" & ENQ & "Quiet Hours" & ENQ & "5:01" & ENQ & "0", p.Cmd("playergetlist|1|2|current||0"))
+            Assert.Equal("OK", p.Cmd("playerplay|1|2|2||Open Fields"))
+            Assert.Equal("Highway" & ENQ & "Amber Road" & ENQ & "Open Fields" & ENQ & "3:45" & ENQ & "0" & ETX & "Dust" & ENQ & "Amber Road" & ENQ & "Open Fields" & ENQ & "4:20" & ENQ & "1", p.Cmd("playergetlist|1|2|current||0"))
             Assert.Equal("ERROR", p.Cmd("playercommand|1|2|99"))
             Assert.Equal("ERROR", p.Cmd("playerplaylist|1|2|7"))
             Assert.Equal("ERROR", p.Cmd("playergetlist|1|2|moods"))
@@ -109,14 +114,21 @@ Public Class PluginTests
             File.Copy(Path.Combine(Host.Root, "feeds", "news.xml"), feed)
             Assert.Equal("Boiler serviced" & EOT & "New porch light", p.Cmd("rssdata|file://feeds/watch.xml" & ETX & "item" & ETX & "title"))
             Assert.Equal("", p.Cmd("rssdata|file://../users.txt" & ETX & "item" & ETX & "title"))
-            ' A feed with an entity the DataSet cannot take falls through to clsRSSParser's tables.
-            web.Bodies("/weather") = System.Text.Encoding.UTF8.GetBytes("<!DOCTYPE rss [<!ENTITY deg 'deg'>]><rss><channel><title>Weather</title><item><title>Sunny</title><temp>20 &deg;</temp></item></channel></rss>")
+            ' A feed with an entity the DataSet cannot take, and with no channel for the RSS toolkit,
+            ' falls through to clsRSSParser's tables.
+            web.Bodies("/weather") = System.Text.Encoding.UTF8.GetBytes("<!DOCTYPE rss [<!ENTITY deg 'deg'>]><rss><title>Weather</title><item><title>Sunny</title><temp>20 &deg;</temp></item></rss>")
             Host.Run("post HSTouch_config apikey=KEY42")
             Assert.Equal("Sunny", p.Cmd("rssdata|" & web.Url & "weather?key=[WEATHERAPIKEY]" & ETX & "item:0" & ETX & "title"))
             Assert.Equal("/weather?key=KEY42", web.Requests.Single)
-            ' The watch thread reads the feed again (RSSUpdateInterval=0: every round of 10 s).
+            ' A feed the DataSet refuses (atom:link beside link) is read by the RSS toolkit.
+            Dim atom As String = "<rss version=""2.0"" xmlns:atom=""http://www.w3.org/2005/Atom""><channel><title>Blog</title><link>http://blog/</link><atom:link href=""http://blog/atom.xml"" rel=""self""/><item><title>First</title></item><item><title>Second</title></item></channel></rss>"
+            web.Bodies("/atom.xml") = System.Text.Encoding.UTF8.GetBytes(atom)
+            Assert.Equal("First" & EOT & "Second", p.Cmd("rssdata|" & web.Url & "atom.xml" & ETX & "item" & ETX & "title"))
+            ' The watch thread reads the feeds again (RSSUpdateInterval=0: every round of 10 s).
             File.WriteAllText(feed, File.ReadAllText(feed).Replace("Boiler serviced", "Boiler repaired"))
+            web.Bodies("/atom.xml") = System.Text.Encoding.UTF8.GetBytes(atom.Replace("Second", "Third"))
             Assert.NotNull(p.WaitFor(Function(m) m = "RSSDATACHANGE|file://feeds/watch.xml" & ETX & "item" & ETX & "title" & ETX & "Boiler repaired" & EOT & "New porch light" & ETX, 30))
+            Assert.NotNull(p.WaitFor(Function(m) m = "RSSDATACHANGE|" & web.Url & "atom.xml" & ETX & "item" & ETX & "title" & ETX & "First" & EOT & "Third" & ETX, 30))
         End Using
     End Sub
 

@@ -438,7 +438,7 @@ Public Class HSPI
                                 ' index 1 fail, so the raw entry is appended instead.
                                 sb.Append(vbTab & parseVals(1) & " on " & parseVals(0))
                             Catch exx As Exception
-                                sb.Append(deviceDescrip)
+                                sb.Append(vbTab & deviceDescrip)
                             End Try
                         End If
                     End If

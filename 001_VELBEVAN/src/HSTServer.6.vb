@@ -250,6 +250,7 @@ Partial Class HSTServer
         If Not GetMusicPlayer(Command_Args, Music) Then Exit Sub
         Try
             Dim index As Integer = GetStringNumber(Command_Args.dataArray(2))
+            Music.Set_CurrentPlaylist = clsMusicTimers.ToTrackList(Music.API.GetCurrentPlaylist)
             Music.Set_Index_CurrentPlaylist = index
             Music.API.PlayPlaylistIndex(index)
         Catch ex As Exception
@@ -275,6 +276,7 @@ Partial Class HSTServer
         Try
             Select Case LCase(f(2))
                 Case "current"
+                    Music.Set_CurrentPlaylist = clsMusicTimers.ToTrackList(Music.API.GetCurrentPlaylist)
                     List = Music.Get_CurrentPlaylist(Val(f(3)), GetStringNumber(f(4)))
                 Case "artists"
                     Music.Set_Artists = SortArray(Music.API.GetArtists())
@@ -460,6 +462,7 @@ Partial Class HSTServer
         Dim ClientObj As ClientConnection
         Dim desc As DictionaryEntry
         Dim fnd As Boolean
+        Dim failed As Boolean
         Try
             For Each desc In Me.ClientTable
                 ClientObj = desc.Value
@@ -473,17 +476,15 @@ Partial Class HSTServer
                         ' Only elements 3 and 4 are forwarded, after a fixed "BROADCAST" tag and
                         ' with a trailing separator.
                         sCli = "BROADCAST|" & Command_Args.dataArray(3) & "|" & Command_Args.dataArray(4) & "|"
-                        If ClientObj.SendData(sCli & Chr(2)) = False Then
-                            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
-                        Else
-                            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
-                        End If
-                        Exit For
+                        If ClientObj.SendData(sCli & Chr(2)) = False Then failed = True
+                        If Command_Args.dataArray(5) <> "BROADCAST" Then Exit For
                     End If
                 End If
             Next
-            If Not fnd Then
+            If Not fnd Or failed Then
                 Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
+            Else
+                Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
             End If
         Catch ex As Exception
             Call WriteDebug("HSTouch Server", "ERROR: Exception in OtherCommand_SendMessage " & ex.Message)

@@ -881,7 +881,7 @@ Module Module1
         Dim sl As New SortedList
         If ar Is Nothing Then Return Nothing
         Try
-            If UBound(ar) < 2 Then Return ar
+            If UBound(ar) < 1 Then Return ar
             For I = 0 To UBound(ar)
                 Try
                     sl.Add(ar(I), ar(I))
@@ -955,7 +955,7 @@ Module Module1
         Public Function Get_CurrentPlaylist(ByVal Direction As Integer, Optional ByVal index As Integer = -1) As String()
             Dim I As Integer
             Dim Max As Integer = mvarList_CurrentPlaylist.Length - 1
-            If Max < 1 Then Return Nothing
+            If Max < 0 Then Return Nothing
             If index < 0 Then
                 index = mvarIndex_CurrentPlaylist
             Else
@@ -978,7 +978,7 @@ Module Module1
                 HighV = L
             End If
             Dim spot_count As Integer = System.Math.Abs(index - L) + 1
-            Dim strOut(spot_count) As String
+            Dim strOut(spot_count - 1) As String
             Dim str_count As Integer = 0
             Dim tmp As track_desc
             For I = LowV To HighV
@@ -1315,7 +1315,7 @@ Module Module1
         ''' The player's playlist as the project's own track_desc(). Each entry's name, artist, album
         ''' and length are read late-bound, so a player may hand back a track type of its own.
         ''' </summary>
-        Private Function ToTrackList(ByVal List As Object) As track_desc()
+        Friend Shared Function ToTrackList(ByVal List As Object) As track_desc()
             If List Is Nothing OrElse TypeOf List Is track_desc() Then Return List
             Dim Tracks As New List(Of track_desc)
             For Each Item As Object In List
@@ -1551,7 +1551,7 @@ Module Module1
                             ds.ReadXml(xr)
                         Catch exo As Exception
                             Try
-                                rssdoc = RssToolkit.Rss.RssDocument.Load(xr)
+                                rssdoc = RssToolkit.Rss.RssDocument.Load(New System.Xml.XmlTextReader(New System.IO.StringReader(xmlstr)))
                                 ds = rssdoc.ToDataSet
                                 use_toolkit = True
                             Catch ex As Exception

@@ -47,6 +47,10 @@ Public Class NeonBlueConfigGenerator
             Config &= GenEventsScreen()
         End If
 
+        If HasMusicScreen Then
+            Config &= GenMusicScreen()
+        End If
+
 
         Config &= Util.GenFooter()
 

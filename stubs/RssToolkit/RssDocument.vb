@@ -15,7 +15,7 @@ Namespace Rss
 
         ''' <summary>
         ''' A "channel" table with the channel's own fields and an "item" table with a row a item;
-        ''' a column is a child element with no children of its own.
+        ''' a column is a child element of RSS's own (no namespace) with no children of its own.
         ''' </summary>
         Public Function ToDataSet() As System.Data.DataSet
             Dim ds As New System.Data.DataSet("rss")
@@ -25,13 +25,13 @@ Namespace Rss
         End Function
 
         Private Shared Sub AddRows(ByVal table As System.Data.DataTable, ByVal rows As IEnumerable(Of XElement))
-            Dim fields = From row In rows From field In row.Elements() Where Not field.HasElements Select field
+            Dim fields = From row In rows From field In row.Elements() Where Not field.HasElements AndAlso field.Name.Namespace = XNamespace.None Select field
             For Each name As String In fields.Select(Function(f) f.Name.LocalName).Distinct()
                 table.Columns.Add(name)
             Next
             For Each row As XElement In rows
                 Dim dr As System.Data.DataRow = table.NewRow()
-                For Each field As XElement In row.Elements().Where(Function(f) Not f.HasElements)
+                For Each field As XElement In row.Elements().Where(Function(f) Not f.HasElements AndAlso f.Name.Namespace = XNamespace.None)
                     dr(field.Name.LocalName) = field.Value
                 Next
                 table.Rows.Add(dr)
