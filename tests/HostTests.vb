@@ -42,7 +42,10 @@ Public Class HostTests
             Assert.Contains("name=""apikey"" value=""K+1""", page)
             Dim mark As Integer = host.Mark
             Using New Panel(host.Port, "Den:ToFile")
-                Assert.Contains("CONNECT from client: Den:ToFile", File.ReadAllText(Path.Combine(host.Root, "Logs", "HSTouch_Server.log")))
+                ' The server may still be writing its next line: read beside that writer.
+                Using log As New StreamReader(New FileStream(Path.Combine(host.Root, "Logs", "HSTouch_Server.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                    Assert.Contains("CONNECT from client: Den:ToFile", log.ReadToEnd)
+                End Using
                 Assert.Null(host.WaitFor("Den:ToFile", 1, mark))
             End Using
             host.Run("post HSTouch_config apikey=K%2B1")

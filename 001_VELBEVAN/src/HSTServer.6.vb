@@ -250,7 +250,7 @@ Partial Class HSTServer
         If Not GetMusicPlayer(Command_Args, Music) Then Exit Sub
         Try
             Dim index As Integer = GetStringNumber(Command_Args.dataArray(2))
-            Music.Set_CurrentPlaylist = clsMusicTimers.ToTrackList(Music.API.GetCurrentPlaylist)
+            Music.Set_CurrentPlaylist = ToTrackList(Music.API.GetCurrentPlaylist)
             Music.Set_Index_CurrentPlaylist = index
             Music.API.PlayPlaylistIndex(index)
         Catch ex As Exception
@@ -276,7 +276,7 @@ Partial Class HSTServer
         Try
             Select Case LCase(f(2))
                 Case "current"
-                    Music.Set_CurrentPlaylist = clsMusicTimers.ToTrackList(Music.API.GetCurrentPlaylist)
+                    Music.Set_CurrentPlaylist = ToTrackList(Music.API.GetCurrentPlaylist)
                     List = Music.Get_CurrentPlaylist(Val(f(3)), GetStringNumber(f(4)))
                 Case "artists"
                     Music.Set_Artists = SortArray(Music.API.GetArtists())

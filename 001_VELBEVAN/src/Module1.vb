@@ -897,6 +897,19 @@ Module Module1
         Return ar
     End Function
 
+    ''' <summary>
+    ''' The player's playlist as the project's own track_desc(). Each entry's name, artist, album
+    ''' and length are read late-bound, so a player may hand back a track type of its own.
+    ''' </summary>
+    Friend Function ToTrackList(ByVal List As Object) As track_desc()
+        If List Is Nothing OrElse TypeOf List Is track_desc() Then Return List
+        Dim Tracks As New List(Of track_desc)
+        For Each Item As Object In List
+            Tracks.Add(New track_desc With {.name = Item.name, .artist = Item.artist, .album = Item.album, .length = Item.length})
+        Next
+        Return Tracks.ToArray
+    End Function
+
     Public Class clsMusicAPIHold
         Public APIName As String = ""
         Public API As Object = Nothing
@@ -1310,19 +1323,6 @@ Module Module1
             End If
 
         End Sub
-
-        ''' <summary>
-        ''' The player's playlist as the project's own track_desc(). Each entry's name, artist, album
-        ''' and length are read late-bound, so a player may hand back a track type of its own.
-        ''' </summary>
-        Friend Shared Function ToTrackList(ByVal List As Object) As track_desc()
-            If List Is Nothing OrElse TypeOf List Is track_desc() Then Return List
-            Dim Tracks As New List(Of track_desc)
-            For Each Item As Object In List
-                Tracks.Add(New track_desc With {.name = Item.name, .artist = Item.artist, .album = Item.album, .length = Item.length})
-            Next
-            Return Tracks.ToArray
-        End Function
 
     End Class
 
