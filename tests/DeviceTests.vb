@@ -26,6 +26,7 @@ Public Class DeviceTests
             Assert.Equal("0", p.Cmd("getdevicevalue|2"))
             Assert.Equal("", p.Cmd("getdeviceinfo|99"))
             Assert.Equal("SetDeviceValue was not provided with a complete set of parameters.", p.Cmd("setdevicevalue|2"))
+            Assert.Equal("SetDeviceValue was passed an invalid device reference.", p.Cmd("setdevicevalue|99|5"))
         End Using
     End Sub
 

@@ -48,6 +48,10 @@ Public Class PluginTests
             ' The next track of the same album is a change the panels hear of.
             Assert.Equal("OK", p.Cmd("playercommand|1|2|7"))
             Assert.NotNull(p.WaitFor("MUSICCHANGE|Stand-in Music|2|1"))
+            ' An unchanged player is polled every 1.5 s without telling the panels anything.
+            Dim told As Integer = p.Count("MUSICCHANGE|")
+            Threading.Thread.Sleep(3500)
+            Assert.Equal(told, p.Count("MUSICCHANGE|"))
             Assert.Equal({"Late Train", "Night Songs", "Blue Trio"}, Split(p.Cmd("playerstatus|1|2"), "|").Skip(3).Take(3))
             Assert.Equal("OK", p.Cmd("playerplaylist|1|2|2"))
             Assert.Equal("Last Call", Split(p.Cmd("playerstatus|1|2"), "|")(3))
@@ -103,6 +107,7 @@ Public Class PluginTests
             Assert.Equal("Hello from Main", p.Cmd("runscript|greet.js||"))
             Assert.Equal("ERROR (1) RunScript was not provided with a complete set of parameters.", p.Cmd("runscript|greet.js|Greet"))
             Assert.Equal("ERROR (4) RunScript was provided with a script file that does not exist: ../users.txt", p.Cmd("runscript|../users.txt|Main|"))
+            Assert.Equal("ERROR (4) RunScript was provided with a script file that does not exist: &greet.js", p.Cmd("runscript|&greet.js|Main|"))
             Assert.Equal("ERROR (2)Error executing script with hs.RunEx - check the BravoBex log for more information.", p.Cmd("runscript|greet.js|Nope|"))
         End Using
     End Sub
@@ -145,6 +150,13 @@ Public Class PluginTests
             Host.Run("speak FILE:../Config/settings.ini")
             Assert.Null(a.WaitFor("PLAYWAV|", 2))
             Assert.Null(b.WaitFor("PLAYWAV|", 0))
+            ' With only an .mp3, a Pocket PC panel, which plays a .wav alone, gets nothing and the others still get it.
+            Using ppc As Panel = New Panel(Host.Port, "Den:SpeakPPC:2:1.0:4").Login()
+                File.WriteAllBytes(Path.Combine(Host.Root, "wave_files", "tone.mp3"), {1, 2, 3})
+                Assert.DoesNotMatch("(?m)^Error: ", Host.Run("speak FILE:tone.mp3"))
+                Assert.Equal("PLAYWAV|AQID", a.WaitFor("PLAYWAV|"))
+                Assert.Null(ppc.WaitFor("PLAYWAV|", 1))
+            End Using
         End Using
     End Sub
 End Class

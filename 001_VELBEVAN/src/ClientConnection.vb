@@ -174,7 +174,10 @@ Friend Class ClientConnection
                     End If
                     Continue While
                 End If
-                Exit While
+                ' Any other socket error, such as a time-out or a reset, is a failed send.
+                WriteDebug("HSTouch Server ERROR", "Socket error in SendData : " & ex.Message)
+                Disconnect()
+                Return False
             Catch ex As Exception
                 WriteDebug("HSTouch Server ERROR",
                     "Exception in SendData line " & Erl.ToString & " : " &
@@ -215,7 +218,11 @@ Friend Class ClientConnection
         Dim newData As String = ""
         Try
             If MyTCPClient Is Nothing Then Exit Sub
-            If Not MyTCPClient.Connected Then Exit Sub
+            ' A lost connection is a disconnect: its teardown also releases the reader thread.
+            If Not MyTCPClient.Connected Then
+                Disconnect()
+                Exit Sub
+            End If
             Try
                 SyncLock (MyTCPClient.GetStream)
 
@@ -226,6 +233,7 @@ Friend Class ClientConnection
 
                 End SyncLock
             Catch ex As Exception
+                Disconnect()
                 Exit Sub
             End Try
 

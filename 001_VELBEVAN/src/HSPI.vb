@@ -78,6 +78,7 @@ Public Class HSPI
         Try
             regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(keyValue, False)
             deviceModel = regKey.GetValue("DeviceModel")
+            regKey.Close()
         Catch e As Exception
 
         End Try
@@ -177,8 +178,8 @@ Public Class HSPI
         ' This is called by HomeSeer when the plugin is loaded
         Dim state As String
 
-        ' A second call while enabled returns success without initialising again; ShutdownIO
-        ' clears the flag.
+        ' A second call after a successful start returns success without initialising again;
+        ' ShutdownIO clears the flag.
         If gIOEnabled = True Then
             ' already enabled
             Return ""
@@ -197,14 +198,13 @@ Public Class HSPI
 
         state = InitHW(port)
         ' InitHW signals success with an empty string. Any other text is returned to the caller,
-        ' and the config link and callbacks are not registered.
+        ' and the config link and callbacks are not registered; a later call tries again.
         If state = "" Then
             ' initialization okay
             InitCommon()
 
+            gIOEnabled = True
         End If
-
-        gIOEnabled = True
 
         Return state
 
@@ -612,10 +612,14 @@ Public Class HSPI
                         End If
                     End If
                 Catch ex As Exception
-                    ' Bad format for duration
-                    sb.Append(" <b>for (invalid duration) </b> " & parseVals(4) & "<br>")
+                    ' No duration field yet
+                    sb.Append(" <b>for (invalid duration) </b><br>")
                 End Try
-                sb.Append("<b>Message: </b>" & parseVals(5))
+                Try
+                    sb.Append("<b>Message: </b>" & parseVals(5))
+                Catch ex As Exception
+
+                End Try
 
         End Select
 

@@ -53,7 +53,7 @@ Partial Friend Class HSTServer
 
 
                             Case "COMMAND", "COMMAND_NOACK"
-                                If Not c.cmd = "GETIMAGE" Then
+                                If Not Split(c.cmd, vbTab)(0).Trim.ToUpper = "GETIMAGE" Then
                                     WriteDebug("", "Client command: (" & c.sender.Name & ") " & c.cmd)
                                 End If
                                 c.sRet = ""
@@ -136,7 +136,7 @@ Partial Friend Class HSTServer
                                                     Try
                                                         MusicCommand_PlayerGetList(c)
                                                     Catch ex As Exception
-                                                        c.sender.SendData(c.id & "|Error")
+                                                        c.sender.SendData(c.id & "|Error" & Chr(2))
                                                     End Try
 120:
                                             End Select
@@ -237,6 +237,7 @@ Partial Friend Class HSTServer
         WriteDebug("HSTouch Server", "ClientAction num:" & ActionNum.ToString & " Dest:" & strDestination & " parm1:" & parm1.ToString & "parm2:" & parm2.ToString)
         Dim de As DictionaryEntry
         Dim c As ClientConnection
+        Dim failed As Boolean
         SyncLock (ClientTable.SyncRoot)
             For Each de In ClientTable
                 c = CType(de.Value, ClientConnection)
@@ -252,19 +253,20 @@ Partial Friend Class HSTServer
 
                     Catch ex As Exception
                         WriteDebug("HSTouch Server Error", "Sending broadcast to " & strDestination & ", exception on " & c.Name & ", :" & ex.Message)
-                        Return False
+                        failed = True
                     End Try
                 End If
             Next
         End SyncLock
 
-        Return True
+        Return Not failed
     End Function
 
     Friend Function RestartClientFromAPI(ByVal strDestination As String) As Boolean
         If strDestination Is Nothing Then strDestination = ""
         Dim de As DictionaryEntry
         Dim c As ClientConnection
+        Dim failed As Boolean
         SyncLock (ClientTable.SyncRoot)
             For Each de In ClientTable
                 c = CType(de.Value, ClientConnection)
@@ -279,13 +281,13 @@ Partial Friend Class HSTServer
                         End If
                     Catch ex As Exception
                         WriteDebug("HSTouch Server Error", "Sending RestartClient command to " & strDestination & ", exception on " & c.Name & ", :" & ex.Message)
-                        Return False
+                        failed = True
                     End Try
                 End If
             Next
         End SyncLock
 
-        Return True
+        Return Not failed
     End Function
 
     Friend Function Broadcast(ByVal strMessage As String, ByVal strDuration As String, ByVal strDestination As String) As Boolean
@@ -296,6 +298,7 @@ Partial Friend Class HSTServer
         If strDuration.Trim = "" Then strDuration = "0"
         Dim de As DictionaryEntry
         Dim c As ClientConnection
+        Dim failed As Boolean
         SyncLock (ClientTable.SyncRoot)
             For Each de In ClientTable
                 c = CType(de.Value, ClientConnection)
@@ -310,13 +313,13 @@ Partial Friend Class HSTServer
                         End If
                     Catch ex As Exception
                         WriteDebug("HSTouch Server Error", "Sending broadcast to " & strDestination & ", exception on " & c.Name & ", :" & ex.Message)
-                        Return False
+                        failed = True
                     End Try
                 End If
             Next
         End SyncLock
 
-        Return True
+        Return Not failed
     End Function
 
 

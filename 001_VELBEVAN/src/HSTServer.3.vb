@@ -9,6 +9,7 @@ Partial Friend Class HSTServer
         Dim data As String = ""
         Dim file As String
         Dim bdata() As Byte
+        Dim failed As Boolean
 
         If strDestination Is Nothing Then strDestination = ""
 
@@ -36,6 +37,9 @@ Partial Friend Class HSTServer
         ' returns True.
         If IO.File.Exists(file) AndAlso IsInWaveFolder(file) Then
             bdata = My.Computer.FileSystem.ReadAllBytes(file)
+            ' CE5 and PPC clients play only a .wav, read once for all of them; with none they get nothing.
+            Dim wavdata() As Byte = Nothing
+            If IO.File.Exists(file.Replace(".mp3", ".wav")) Then wavdata = My.Computer.FileSystem.ReadAllBytes(file.Replace(".mp3", ".wav"))
             ' An empty file sends nothing.
             If bdata.Length > 0 Then
                 ' The lock is held for every send, so other code that locks ClientTable waits
@@ -45,12 +49,13 @@ Partial Friend Class HSTServer
                         sockClient = CType(de.Value, ClientConnection)
                         If Not sockClient Is Nothing Then
                             If Not sockClient.ReadyToRemove Then
-                                ' CE5 and PPC clients always get the .wav bytes, read again for
-                                ' each such client, even when the .mp3 was chosen.
+                                ' CE5 and PPC clients always get the .wav bytes, even when the
+                                ' .mp3 was chosen.
                                 If sockClient.Client_Platform = ClientConnection.Client_Platforms.Client_Platform_CE5 _
                                     Or sockClient.Client_Platform = ClientConnection.Client_Platforms.Client_Platform_PPC Then
                                     'only use wav for pocket PC
-                                    data = "PLAYWAV|" & Convert.ToBase64String(My.Computer.FileSystem.ReadAllBytes(file.Replace(".mp3", ".wav"))) & Chr(2)
+                                    If wavdata Is Nothing Then Continue For
+                                    data = "PLAYWAV|" & Convert.ToBase64String(wavdata) & Chr(2)
                                 Else
                                     data = "PLAYWAV|" & Convert.ToBase64String(bdata) & Chr(2)
                                 End If
@@ -68,9 +73,8 @@ Partial Friend Class HSTServer
                                     End If
                                 Catch ex As Exception
                                     WriteDebug("HSTouch Server Error", "Speaking to " & strDestination & ", exception on " & sockClient.Name & ", :" & ex.Message)
-                                    ' The first failed send ends the loop and returns False, so
-                                    ' clients later in the table get nothing.
-                                    Return (False)
+                                    ' The other clients are still served; the result is False.
+                                    failed = True
                                 End Try
                             End If
                         End If
@@ -78,7 +82,7 @@ Partial Friend Class HSTServer
                 End SyncLock
             End If
         End If
-        Return (True)
+        Return (Not failed)
     End Function
 
     ''' <summary>
@@ -347,9 +351,9 @@ Partial Friend Class HSTServer
             End If
             Do While Not en.Finished
                 Command_Args.dv = en.GetNext
-                ' Exclude the Z-Wave root device
-                If Command_Args.dv.dev_type_string <> "Z-Wave Root Device" Then
-                    If Not Command_Args.dv Is Nothing Then
+                If Not Command_Args.dv Is Nothing Then
+                    ' Exclude the Z-Wave root device
+                    If Command_Args.dv.dev_type_string <> "Z-Wave Root Device" Then
                         If Command_Args.sRet.Trim <> "" Then Command_Args.sRet += Chr(6)
                         Command_Args.sRet += "1" & ETX
                         Command_Args.sRet += Command_Args.dv.Name & ETX

@@ -354,6 +354,11 @@ Partial Friend Class HSTServer
 
         sDV = ""
 
+        If Command_Args.dv Is Nothing Then
+            WriteDebug("HSTouch Server Error", "SetDeviceValue was passed an invalid device reference.")
+            Command_Args.sender.SendData(Command_Args.id & "|SetDeviceValue was passed an invalid device reference." & vbSTX)
+            Exit Sub
+        End If
         sDV = Command_Args.dv.hc.ToString.Trim & Command_Args.dv.dc.ToString.Trim
 
         ' The value is applied through the hc and dc code with the "Value Set" command.

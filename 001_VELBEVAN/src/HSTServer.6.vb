@@ -340,8 +340,6 @@ Partial Class HSTServer
         End Try
         If sTmp Is Nothing Then sTmp = ""
         If sTmp.Trim <> "" Then sTmp = Replace(sTmp, "|", "/")
-        Command_Args.sRet = Command_Args.sRet & sTmp & "|"
-        If sTmp.Trim <> "" Then sTmp = Replace(sTmp, "|", "/")
         Command_Args.sRet = Command_Args.sRet & sTmp
         Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
     End Sub
@@ -454,6 +452,8 @@ Partial Class HSTServer
                 Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
             End If
         Catch ex As Exception
+            Call WriteDebug("HSTouch Server", "ERROR: Exception in OtherCommand_RestartClient " & ex.Message)
+            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
         End Try
     End Sub
 

@@ -232,7 +232,7 @@ Partial Class HSTServer
 
             If RSSAction = "" Then
                 Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
-
+                Exit Sub
             End If
 
             sFinal_Ret = GetRSSData(RSSAction, RSSSource, RSSData, RSSParm1, RSSParm2)
@@ -444,9 +444,11 @@ err2:
                                     newImage.Save(msout, System.Drawing.Imaging.ImageFormat.Png)
                                     image_data = msout.ToArray
                                 End If
+                                newImage.Dispose()
 
                             End If
                         End If
+                        image.Dispose()
 
                         image_str = Convert.ToBase64String(image_data)
 
@@ -501,6 +503,7 @@ SendImage:
                     Dim imgh, imgw As Integer
                     imgw = image.Width
                     imgh = image.Height
+                    image.Dispose()
                     fs.Close()
 
                     If imgwidth <> 0 And imgheight <> 0 Then
@@ -515,22 +518,26 @@ SendImage:
                             g.DrawImage(originalImage, 0, 0, imgwidth, imgheight)
 
                             Dim ext As String = IO.Path.GetExtension(ImageName).ToLower
+                            Dim sTempName As String = IO.Path.ChangeExtension(sFileName, ".temp" & IO.Path.GetExtension(sFileName))
                             If ext = ".jpg then" Then
-                                newImage.Save(sFileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Jpeg)
+                                newImage.Save(sTempName, System.Drawing.Imaging.ImageFormat.Jpeg)
                             ElseIf IO.Path.GetExtension(ImageName).ToLower = ".png" Then
-                                newImage.Save(sFileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Png)
+                                newImage.Save(sTempName, System.Drawing.Imaging.ImageFormat.Png)
                             ElseIf IO.Path.GetExtension(ImageName).ToLower = ".gif" Then
-                                newImage.Save(sFileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Gif)
+                                newImage.Save(sTempName, System.Drawing.Imaging.ImageFormat.Gif)
                             ElseIf IO.Path.GetExtension(ImageName).ToLower = ".bmp" Then
-                                newImage.Save(sFileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Bmp)
+                                newImage.Save(sTempName, System.Drawing.Imaging.ImageFormat.Bmp)
                             Else
-                                newImage.Save(sFileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Jpeg)
+                                newImage.Save(sTempName, System.Drawing.Imaging.ImageFormat.Jpeg)
                             End If
 
-                            converted_image_data = My.Computer.FileSystem.ReadAllBytes(sFileName.Replace(".", ".temp."))
+                            g.Dispose()
+                            originalImage.Dispose()
+                            newImage.Dispose()
+                            converted_image_data = My.Computer.FileSystem.ReadAllBytes(sTempName)
 
                             Try
-                                IO.File.Delete(sFileName.Replace(".", ".temp."))
+                                IO.File.Delete(sTempName)
                             Catch ex As Exception
 
                             End Try

@@ -39,15 +39,11 @@ Partial Friend Class HSTServer
             End If
 
 
-            If Command_Args.dataArray(0).StartsWith("&") Then
-
-            Else
-                'Check the validity of the command parameter... 
-                If Not IsInScriptsFolder(Command_Args.dataArray(0).Trim) OrElse Not System.IO.File.Exists(gEXEPath & "\scripts\" & Command_Args.dataArray(0)) Then
-                    WriteDebug("HSTouch Server Error", "(4) RunScript was provided with a script file that does not exist: " & Command_Args.dataArray(0))
-                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (4) RunScript was provided with a script file that does not exist: " & Command_Args.dataArray(0) & vbStx)
-                    Exit Sub
-                End If
+            'Check the validity of the command parameter... 
+            If Not IsInScriptsFolder(Command_Args.dataArray(0).Trim) OrElse Not System.IO.File.Exists(gEXEPath & "\scripts\" & Command_Args.dataArray(0)) Then
+                WriteDebug("HSTouch Server Error", "(4) RunScript was provided with a script file that does not exist: " & Command_Args.dataArray(0))
+                Command_Args.sender.SendData(Command_Args.id & "|ERROR (4) RunScript was provided with a script file that does not exist: " & Command_Args.dataArray(0) & vbStx)
+                Exit Sub
             End If
         Else
             WriteDebug("HSTouch Server Error", "(3) RunScript was not provided with a complete set of parameters.")
@@ -129,6 +125,7 @@ Partial Friend Class HSTServer
             End Try
             If colPlugins Is Nothing Then
                 WriteDebug("", "ERROR: Could not get any thermostat plugins.")
+                Command_Args.sender.SendData(Command_Args.id & "|NONE" & vbStx)
                 Exit Sub
             End If
             Dim ThermData As String
@@ -154,8 +151,6 @@ Partial Friend Class HSTServer
                         If tempName Is Nothing Then tempName = ""
                         If tempName.Trim = "" Then
                         Else
-                            If ThermData <> "" Then ThermData &= Chr(5)
-
                             Dim numstats As Integer
                             Dim numtemps As Integer
                             Try
@@ -165,6 +160,7 @@ Partial Friend Class HSTServer
                             End Try
                             WriteDebug("", "NumStats: " & numstats.ToString)
                             If numstats <> 0 Then
+                                If ThermData <> "" Then ThermData &= Chr(5)
                                 For i As Integer = 1 To numstats
                                     If i > 1 Then ThermData &= Chr(5)
                                     ThermData &= tempName & vbEtx

@@ -284,17 +284,13 @@ Dialog_Check_Connection_Start:
                     Try
                         ' The key is read and incremented under the table lock. If Add fails, for
                         ' example on a duplicate key, the entry is retried once with the next
-                        ' number.
+                        ' number; the entry that holds the key stays.
                         uConn.ConnectionKey = ConnectionKeyNum
                         ConnectionKeyNum += 1
                         WriteDebug("", "Adding client " & uConn.RemoteIPAddress.ToString & " to client table with key " & ConnectionKeyNum.ToString)
                         ClientTable.Add(uConn.ConnectionKey, uConn)
                     Catch ex As Exception
                         WriteDebug("", "Error adding client to client table: " & ex.Message)
-                        Try
-                            ClientTable.Remove(uConn.ConnectionKey)
-                        Catch exRemove As Exception
-                        End Try
                         Try
                             uConn.ConnectionKey = ConnectionKeyNum
                             ConnectionKeyNum += 1

@@ -826,20 +826,26 @@ Module Module1
         Try
             resStream = asm.GetManifestResourceStream(resname)
         Catch ex As Exception
+            bw.Close()
             Return "Creating resource file stream for " & resname & ", Error (3) returned is " & ex.Message
         End Try
         If resStream Is Nothing Then
+            bw.Close()
             Return "Embedded resource " & resname & " was not found in the manifest assembly."
         End If
         ReDim buffer(CInt(resStream.Length))
         Try
             iRead = resStream.Read(buffer, 0, CInt(resStream.Length))
         Catch ex As Exception
+            bw.Close()
+            resStream.Close()
             Return "Reading resource stream from " & resname & ", Error (4) returned is " & ex.Message
         End Try
+        resStream.Close()
         Try
             fs.Write(buffer, 0, iRead)
         Catch ex As Exception
+            bw.Close()
             Return "Writing file from stream resource " & resname & ", Error (5) returned is " & ex.Message
         End Try
         bw.Close()
@@ -1484,6 +1490,7 @@ Module Module1
         Try
             If RSSWatchThread Is Nothing Then
                 RSSWatchThread = New Threading.Thread(AddressOf RSSWatchThreadProc)
+                RSSWatchThread.IsBackground = True
                 RSSWatchThread.Start()
             End If
             If url.Contains("worldweatheronline.com") Then

@@ -62,9 +62,9 @@ Friend Module Util
     ''' <summary>
     ''' Returns a value from 0 up to Int32.MaxValue - 1, never negative.
     ''' </summary>
-    Public Function GenID() As Int32
+    Private Ran As New Random
 
-        Dim Ran As New Random
+    Public Function GenID() As Int32
 
         Return Ran.Next()
 
@@ -92,16 +92,16 @@ Friend Module Util
 
         For Each Match In Text.RegularExpressions.Regex.Matches(ModXML, ">\$[A-Z0-9_]*<")
 
-            ' Matches come from the unmodified text, but Replace swaps every occurrence of the
-            ' name at once. A name repeated in the file therefore gets the value from its first
-            ' match.
+            ' Matches come from the unmodified text in document order. Each replaces only the first
+            ' occurrence still left of the whole match, brackets included, so a repeated name gets
+            ' one value per place and $HEIGHT leaves $HEIGHT_LESS_60 alone.
             Replacement = Match.Value
 
             'Chops off odd caracters and ensures no whitespace is left.
             Replacement = Replacement.Trim(CType("<", Char)).Trim(CType(">", Char)).Trim()
 
             'Replace the matched variable name in the XML string with the substituted value provided by the passed generator.
-            ModXML = Replace(ModXML, Replacement, Generator.HandleVar(Replacement))
+            ModXML = Replace(ModXML, Match.Value, ">" & Generator.HandleVar(Replacement) & "<", 1, 1)
 
 
         Next

@@ -117,7 +117,8 @@ Public Class clsRSSParser
     Private Sub Interpret_Node(ByRef r_node As XmlNode, ByVal Level As Integer)
 
 
-        If r_node Is Nothing Then
+        ' The XML declaration, processing instructions and comments hold no feed data.
+        If r_node Is Nothing OrElse r_node.NodeType = XmlNodeType.XmlDeclaration OrElse r_node.NodeType = XmlNodeType.ProcessingInstruction OrElse r_node.NodeType = XmlNodeType.Comment Then
 
             Exit Sub
 
@@ -157,9 +158,9 @@ Public Class clsRSSParser
             CName = SplitNodeName(r_node.Name)
             Data = r_node.Value
 
-            ' Text nodes have no usable name of their own, so they reuse the names saved by their
-            ' element.
-            If CName.Trim.ToLower = "#text" Then
+            ' Text and CDATA nodes have no usable name of their own, so they reuse the names saved
+            ' by their element.
+            If CName.Trim.ToLower = "#text" OrElse CName.Trim.ToLower = "#cdata-section" Then
 
                 TName = PreTable
                 ParentInnerXML = PreInnerXML
@@ -198,7 +199,8 @@ Public Class clsRSSParser
 
 
         Catch ex As Exception
-            MsgBox("R line " & Erl().ToString & ", " & ex.Message)
+            ' ProcessData then gives Nothing, not a half-filled DataSet.
+            Throw
         End Try
 
 
@@ -261,7 +263,7 @@ Public Class clsRSSParser
             Level -= 1
 
         Catch ex As Exception
-            MsgBox("ProcessChild Line " & Erl().ToString & ", " & ex.Message)
+            Throw
         End Try
 
     End Sub
@@ -728,7 +730,7 @@ Public Class clsRSSParser
             Next i
 
         Catch ex As Exception
-            MsgBox("Flush, line " & Erl().ToString & ": " & ex.Message)
+            Throw
         End Try
 
     End Sub
