@@ -53,6 +53,7 @@ Public Class HostTests
             Using New Panel(host.Port, "Den:ToHost")
                 Assert.NotNull(host.WaitFor("Client Den (127.0.0.1/", 5, mark))
             End Using
+            host.WaitFor("named ToHost has DISCONNECTED", 5, mark)
             ' The companion plug-in registered its own page.
             Assert.Contains("Nothing to configure for this plug-in.", host.Run("page HSTouchAndroid_config"))
             Assert.Equal("", host.Run("post HSTouchAndroid_config x=1").Trim)
