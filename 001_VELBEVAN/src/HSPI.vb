@@ -91,13 +91,13 @@ Public Class HSPI
     End Function
 
     Public Sub SetIOEx(ByVal dv As Object, ByVal housecode As String, ByVal devicecode As String, ByVal command As Short, ByVal brightness As Short, ByVal data1 As Short, ByVal data2 As Short, ByVal voice_command As String, ByVal host As String)
-        Dim verbose_logging As Boolean
-        verbose_logging = False
+        Dim own_device As Boolean
+        own_device = False
 
         ' A device that belongs to another interface is ignored.
         If Not dv Is Nothing Then
             If dv.interface.trim = "HSTouch Server" Then
-                verbose_logging = True
+                own_device = True
                 WriteDebug("", "SetIOEx called for " & dv.location & " " & dv.location2 & " " & dv.name)
             Else
                 Exit Sub
@@ -106,7 +106,7 @@ Public Class HSPI
 
         ' Without a device, the call is handled only when housecode matches gBaseCode, ignoring
         ' case and blanks around housecode.
-        If Not verbose_logging Then
+        If Not own_device Then
             '   we should handle this command only if it matches our house code
             If gBaseCode.ToUpper <> housecode.Trim.ToUpper Then Exit Sub
         End If
@@ -685,7 +685,7 @@ Public Class HSPI
     ''' </summary>
     Public Sub TriggerAction(ByRef actionstr As String)
 
-        Dim b_list As Boolean = False
+        Dim all_clients As Boolean = False
 
         If (actionstr Is Nothing) Then Exit Sub
         If (actionstr.Trim = "") Then Exit Sub
@@ -787,12 +787,12 @@ Public Class HSPI
 
                 HST_Server.ClientAction(HSTServer.Actions.Screen_Show_Also, dest, parseVals(4), "")
             Case "Send Message to Client(s)"
-                ' b_list selects an empty client argument, which is what Broadcast receives when
+                ' all_clients selects an empty client argument, which is what Broadcast receives when
                 ' all clients are chosen.
                 If parseVals(3) = "All Clients" Then        ' Trick to get the client to broadcast to all.
-                    b_list = True
+                    all_clients = True
                 Else
-                    b_list = False
+                    all_clients = False
 
                     If parseVals(3).ToLower.Contains(" on ") Then
                         parseVals(3) = Replace(parseVals(3), " on ", ":", , , CompareMethod.Binary).Trim
@@ -831,7 +831,7 @@ Public Class HSPI
 
                     End Try
 
-                    If b_list = True Then
+                    If all_clients = True Then
                         ' The duration is passed on as the original text, not as the parsed
                         ' TimeSpan.
                         HST_Server.Broadcast(msg, parseVals(4), "")

@@ -31,7 +31,7 @@ Partial Friend Class HSTServer
 
             Dim exitLoop As Boolean
             Command_args.sRet = ""
-            Dim hsControllerRef As Object = Nothing
+            Dim plugObject As Object = Nothing
             Dim baseTID As Integer = -1
             Dim baseSID As Integer = -1
 
@@ -39,12 +39,12 @@ Partial Friend Class HSTServer
                 ' The plugin object is late-bound, so the Cmd* calls below are resolved at run
                 ' time. A missing method throws, which the handlers around those calls turn into
                 ' ret = -1.
-                hsControllerRef = hs.Plugin(Command_args.dataArray(0).Trim)
+                plugObject = hs.Plugin(Command_args.dataArray(0).Trim)
             Catch ex As Exception
-                hsControllerRef = Nothing
+                plugObject = Nothing
             End Try
 
-            If hsControllerRef Is Nothing Then
+            If plugObject Is Nothing Then
                 'not enough parameters were provided
                 WriteDebug("HSTouch Server Error", "(2-PlugName) ThermostatCommand was not provided with a complete set of parameters.")
                 Command_args.sender.SendData(Command_args.id & "|(2-PlugName) ThermostatCommand was not provided with a complete set of parameters." & Chr(2))
@@ -84,7 +84,7 @@ Partial Friend Class HSTServer
             If heatVal >= 0 Then
                 Try
                     ' This commands the heat setpoint
-                    ret = hsControllerRef.CmdSetHeat(baseTID, heatVal, baseSID)
+                    ret = plugObject.CmdSetHeat(baseTID, heatVal, baseSID)
                 Catch ex2 As Exception
                     ret = -1
                 End Try
@@ -107,7 +107,7 @@ Partial Friend Class HSTServer
             If coolVal >= 0 Then
                 Try
                     ' This commands the cool setpoint
-                    ret = hsControllerRef.CmdSetCool(baseTID, coolVal, baseSID)
+                    ret = plugObject.CmdSetCool(baseTID, coolVal, baseSID)
                 Catch ex2 As Exception
                     ret = -1
                 End Try
@@ -128,7 +128,7 @@ Partial Friend Class HSTServer
             If modeval >= 0 Then
                 Try
                     ' This commands the mode
-                    ret = hsControllerRef.CmdSetMode(baseTID, modeval, baseSID)
+                    ret = plugObject.CmdSetMode(baseTID, modeval, baseSID)
                 Catch ex2 As Exception
                     ret = -1
                 End Try
@@ -149,7 +149,7 @@ Partial Friend Class HSTServer
             End Try
             If fanVal >= 0 Then
                 Try
-                    ret = hsControllerRef.CmdSetFan(baseTID, fanVal, baseSID)
+                    ret = plugObject.CmdSetFan(baseTID, fanVal, baseSID)
                 Catch ex2 As Exception
                     ret = -1
                 End Try
@@ -170,7 +170,7 @@ Partial Friend Class HSTServer
             End Try
             If holdVal >= 0 Then
                 Try
-                    ret = hsControllerRef.CmdSetHold(baseTID, holdVal, baseSID)
+                    ret = plugObject.CmdSetHold(baseTID, holdVal, baseSID)
                 Catch ex2 As Exception
                     ret = -1
                 End Try

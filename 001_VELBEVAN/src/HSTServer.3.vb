@@ -136,8 +136,8 @@ Partial Friend Class HSTServer
     ''' </summary>
     Protected Sub DeviceCommand_CAPIHandleButton(ByVal Command_Args As Command_Data)
         Dim dv_ID As Integer
-        Dim bData As String = ""
-        Dim ret_string As String = ""
+        Dim ButtonName As String = ""
+        Dim ButtonData As String = ""
         Dim ret As String
 
         Try
@@ -165,17 +165,17 @@ Partial Friend Class HSTServer
             Exit Sub
         End If
 
-        bData = Command_Args.dataArray(1)
-        If bData Is Nothing Then bData = ""
-        If bData.Trim = "" Then
+        ButtonName = Command_Args.dataArray(1)
+        If ButtonName Is Nothing Then ButtonName = ""
+        If ButtonName.Trim = "" Then
             WriteDebug("HSTouch Server Error", "(4) CAPIHandleButton was passed an invalid button name.")
             Command_Args.sender.SendData(Command_Args.id & "|(4) CAPIHandleButton was passed an invalid button name." & Chr(2))
             Exit Sub
         End If
 
-        ret_string = Command_Args.dataArray(2)
-        If ret_string Is Nothing Then ret_string = ""
-        If ret_string.Trim = "" Then
+        ButtonData = Command_Args.dataArray(2)
+        If ButtonData Is Nothing Then ButtonData = ""
+        If ButtonData.Trim = "" Then
             WriteDebug("HSTouch Server Error", "(5) CAPIHandleButton was passed invalid button data.")
             Command_Args.sender.SendData(Command_Args.id & "|(5) CAPIHandleButton was passed invalid button data." & Chr(2))
             Exit Sub
@@ -183,10 +183,10 @@ Partial Friend Class HSTServer
         ret = ""
 
         Try
-            WriteDebug("", "CAPIHANDLEBUTTON name: " & bData & " Data: " & ret_string)
+            WriteDebug("", "CAPIHANDLEBUTTON name: " & ButtonName & " Data: " & ButtonData)
             ' The host reports success with an empty string. Any text, or an exception message, is
             ' sent back as the failure reason.
-            ret = hs.CAPIHandleButton(bData, ret_string)
+            ret = hs.CAPIHandleButton(ButtonName, ButtonData)
         Catch ex As Exception
             ret = ex.Message
         End Try
@@ -264,7 +264,7 @@ Partial Friend Class HSTServer
     ''' </summary>
     Protected Sub DeviceCommand_CAPIHandleStatus(ByVal Command_Args As Command_Data)
 
-        Dim ret_bool As Integer
+        Dim flag As Integer
         Dim dv_ID As Integer
         Dim ret As String
 
@@ -303,15 +303,15 @@ Partial Friend Class HSTServer
         Try
             ' A value too large for Integer, or a missing third field, ends up as 0 rather than an
             ' error.
-            ret_bool = CInt(Val(Command_Args.dataArray(2).Trim))
+            flag = CInt(Val(Command_Args.dataArray(2).Trim))
         Catch ex As Exception
-            ret_bool = 0
+            flag = 0
         End Try
 
         ret = ""
 
         Try
-            ret = hs.CAPIHandleStatus(dv_ID, Command_Args.cmd, ret_bool)
+            ret = hs.CAPIHandleStatus(dv_ID, Command_Args.cmd, flag)
         Catch ex As Exception
             ret = ex.Message
         End Try

@@ -17,7 +17,7 @@ Partial Friend Class HSTServer
 
         Dim oEnumerator As Object
 
-        Dim cC As Object
+        Dim device As Object
 
         Try
 
@@ -27,24 +27,24 @@ Partial Friend Class HSTServer
                 Exit Sub
             End If
 
-            Dim dv As Object
+            Dim Status As Object
             Dim sImg As String
 
             Do While Not oEnumerator.Finished
-                cC = oEnumerator.GetNext()
+                device = oEnumerator.GetNext()
                 ' Z-Wave root devices are left out of the reply entirely.
-                If cC.dev_type_string <> "Z-Wave Root Device" Then
+                If device.dev_type_string <> "Z-Wave Root Device" Then
 
                     Try
-                        dv = hs.CAPIGetStatus(cC.ref)
+                        Status = hs.CAPIGetStatus(device.ref)
                     Catch ex As Exception
-                        dv = Nothing
+                        Status = Nothing
                         ' If the status lookup throws, that device is dropped from the reply
                         ' rather than failing the whole request.
                         Continue Do
                     End Try
 
-                    sImg = dv.ImageFile
+                    sImg = Status.ImageFile
 
                     ' A leading slash is needed so the path joins cleanly after "\html". For
                     ' example, "images/a.gif" becomes "/images/a.gif" and is checked at
@@ -74,7 +74,7 @@ Partial Friend Class HSTServer
                     End If
 
                     ' The status is HTML-decoded so entities reach the panel as plain text.
-                    sCurData = cC.Ref.ToString & vbETX & HtmlDecode(dv.Status) & vbETX & sImg
+                    sCurData = device.Ref.ToString & vbETX & HtmlDecode(Status.Status) & vbETX & sImg
 
                     sReply.Append(sCurData)
                     ' Chr(4) follows every record, including the last one. An empty device list

@@ -309,7 +309,7 @@ Partial Class HSTServer
     ''' A short form of the status reply with only two fields: duration, then comment with pipes
     ''' replaced.
     ''' </summary>
-    Protected Sub MusicCommand_XXXXXXXXXXXXXX(ByVal Command_Args As Command_Data)
+    Protected Sub MusicCommand_PlayerShortStatus(ByVal Command_Args As Command_Data)
         Dim sTmp As String
         Dim Music As clsMusicAPIHold = Nothing
         Try

@@ -366,7 +366,7 @@ Partial Class HSTServer
                                     image_cache.Remove(de.Key)
                                     Exit For
                                 Else
-                                    image_str = ii.image_hex_data
+                                    image_str = ii.image_base64_data
                                     GoTo SendImage
                                 End If
                             End If
@@ -453,7 +453,7 @@ err2:
                         image_str = Convert.ToBase64String(image_data)
 
                         Dim ii As New image_item
-                        ii.image_hex_data = image_str
+                        ii.image_base64_data = image_str
                         ii.ip = ip
                         ii.url = ImageName
                         ii.timer = Date.Now

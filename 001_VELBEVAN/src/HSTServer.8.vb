@@ -10,7 +10,7 @@ Partial Friend Class HSTServer
     Protected Sub OtherCommand_RunScript(ByVal Command_Args As Command_Data)
 
         Dim ret As Object = Nothing
-        Dim ErrMessage As String
+        Dim FunctionName As String
         Dim cScript As String
 
         Try
@@ -52,11 +52,11 @@ Partial Friend Class HSTServer
         End If
 
         cScript = Command_Args.dataArray(0).Trim
-        ErrMessage = Command_Args.dataArray(1).Trim
+        FunctionName = Command_Args.dataArray(1).Trim
         WriteDebug("", "Running script: " & cScript)
         If Command_Args.dataArray(2).Trim = "" Then
 
-            If ErrMessage.Trim.ToUpper = "MAIN" Then
+            If FunctionName.Trim.ToUpper = "MAIN" Then
                 Try
                     ret = hs.RunEx(cScript, "Main", Nothing)
                 Catch ex As Exception
@@ -65,7 +65,7 @@ Partial Friend Class HSTServer
                 End Try
             Else
                 Try
-                    ret = hs.RunEx(cScript, ErrMessage, "")
+                    ret = hs.RunEx(cScript, FunctionName, "")
                 Catch ex As Exception
                     Command_Args.sender.SendData(Command_Args.id & "|ERROR (2)Error executing script with hs.RunEx - check the BravoBex log for more information." & vbStx)
                     Exit Sub
@@ -76,7 +76,7 @@ Partial Friend Class HSTServer
                 Dim ParmArray() As Object
                 ParmArray = Split(Command_Args.dataArray(2), vbEot)
                 Try
-                    ret = hs.RunEx(cScript, ErrMessage, ParmArray)
+                    ret = hs.RunEx(cScript, FunctionName, ParmArray)
                 Catch ex As Exception
                     Command_Args.sender.SendData(Command_Args.id & "|ERROR (3)Error executing script with hs.RunEx - check the BravoBex log for more information." & vbStx)
                     Exit Sub
@@ -85,7 +85,7 @@ Partial Friend Class HSTServer
                 Dim sParmArray As String
                 sParmArray = Command_Args.dataArray(2)
                 Try
-                    ret = hs.RunEx(cScript, ErrMessage, sParmArray)
+                    ret = hs.RunEx(cScript, FunctionName, sParmArray)
                 Catch ex As Exception
                     Command_Args.sender.SendData(Command_Args.id & "|ERROR (4)Error executing script with hs.RunEx - check the BravoBex log for more information." & vbStx)
                     Exit Sub

@@ -201,16 +201,14 @@ Partial Friend Class HSTServer
                 'store in the collection and broadcast
                 ThermostatData(ThisThermostatInfo.KeyValue) = ThisThermostatInfo
                 WriteDebug("", "THERMOSTAT Change detected")
-                Dim DictEnumator As Collections.IDictionaryEnumerator
+                Dim DictEnumerator As Collections.IDictionaryEnumerator
                 Dim LastStat As DictionaryEntry
-                Dim LastStatEnumator As Object
                 Dim ThermStatItem As ThermostatSubscriptionItem
-                DictEnumator = ThermostatSubscriptions.GetEnumerator
+                DictEnumerator = ThermostatSubscriptions.GetEnumerator
                 ' Sends one message per subscription whose plugin, thermostat and sensor all
                 ' match. Since keys are unique, that is at most one message.
-                Do While (DictEnumator.MoveNext)
-                    LastStatEnumator = DictEnumator.Current
-                    LastStat = CType(LastStatEnumator, DictionaryEntry)
+                Do While (DictEnumerator.MoveNext)
+                    LastStat = CType(DictEnumerator.Current, DictionaryEntry)
                     ThermStatItem = CType(LastStat.Value, ThermostatSubscriptionItem)
                     If ThermStatItem.PluginName = ThisThermostatInfo.PluginName Then
                         If ThermStatItem.ThermostatNumber = ThisThermostatInfo.ThermostatNumber Then

@@ -108,13 +108,6 @@ Module Module1
         Library
     End Enum
 
-    Public Enum MediaUncommon_player_status_change
-        SongChanged = 1
-        PlayStatusChanged
-        PlayList
-        Library
-    End Enum
-
     <Serializable()> Public Enum player_state_values
         playing = 1
         stopped
@@ -1144,18 +1137,18 @@ Module Module1
             End Get
         End Property
 
-        Public Sub SomethingChanged(ByVal ChangeType As MediaUncommon_player_status_change)
-            If ChangeType = MediaUncommon_player_status_change.PlayStatusChanged Then
+        Public Sub SomethingChanged(ByVal ChangeType As player_status_change)
+            If ChangeType = player_status_change.PlayStatusChanged Then
                 Try
                     HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|2" & Chr(2))
                 Catch ex As Exception
                 End Try
-            ElseIf ChangeType = MediaUncommon_player_status_change.SongChanged Then
+            ElseIf ChangeType = player_status_change.SongChanged Then
                 Try
                     HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|1" & Chr(2))
                 Catch ex As Exception
                 End Try
-            ElseIf ChangeType = MediaUncommon_player_status_change.PlayList Then
+            ElseIf ChangeType = player_status_change.PlayList Then
                 Try
                     HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|3" & Chr(2))
                 Catch ex As Exception
@@ -1188,7 +1181,7 @@ Module Module1
             MusicAPIHold = WhichMusic
         End Sub
 
-        Private Sub PlayChanged_Local(ByVal Change_Type As MediaUncommon_player_status_change)
+        Private Sub PlayChanged_Local(ByVal Change_Type As player_status_change)
             If MusicAPIHold Is Nothing Then Exit Sub
             If MusicAPIHold.API Is Nothing Then Exit Sub
             MusicAPIHold.SomethingChanged(Change_Type)
@@ -1227,7 +1220,7 @@ Module Module1
             If new_state <> _CurrentState Then
                 _CurrentState = new_state
                 Try
-                    PlayChanged_Local(MediaUncommon_player_status_change.PlayStatusChanged)
+                    PlayChanged_Local(player_status_change.PlayStatusChanged)
                 Catch ex As Exception
                 End Try
             End If
@@ -1257,7 +1250,7 @@ Module Module1
             If strTmp <> _CurrentTrack Then
                 _CurrentTrack = strTmp
                 Try
-                    PlayChanged_Local(MediaUncommon_player_status_change.SongChanged)
+                    PlayChanged_Local(player_status_change.SongChanged)
                     Changed = True
                 Catch ex As Exception
                 End Try
@@ -1268,13 +1261,13 @@ Module Module1
             Catch ex As Exception
                 ListHolder = Nothing
             End Try
-            Dim tint As Integer
+            Dim newListIndex As Integer
 
 
             Try
-                tint = UBound(ListHolder)
+                newListIndex = UBound(ListHolder)
             Catch ex As Exception
-                tint = -1
+                newListIndex = -1
             End Try
 
             Try
@@ -1283,11 +1276,11 @@ Module Module1
                 listIndex = -1
             End Try
 
-            If tint <> listIndex Then
+            If newListIndex <> listIndex Then
                 MusicAPIHold.Set_CurrentPlaylist = ListHolder
                 If Changed = False Then
                     Try
-                        PlayChanged_Local(MediaUncommon_player_status_change.PlayList)
+                        PlayChanged_Local(player_status_change.PlayList)
                         Changed = True
                     Catch ex As Exception
                     End Try
@@ -1305,7 +1298,7 @@ Module Module1
                 _CurrentArtist = strTmp
                 If Changed = False Then
                     Try
-                        PlayChanged_Local(MediaUncommon_player_status_change.SongChanged)
+                        PlayChanged_Local(player_status_change.SongChanged)
                         Changed = True
                     Catch ex As Exception
                     End Try
@@ -1321,7 +1314,7 @@ Module Module1
                 _CurrentAlbum = strTmp
                 If Changed = False Then
                     Try
-                        PlayChanged_Local(MediaUncommon_player_status_change.SongChanged)
+                        PlayChanged_Local(player_status_change.SongChanged)
                         Changed = True
                     Catch ex As Exception
                     End Try

@@ -29,5 +29,5 @@ Friend Class image_item
     Public ip As String
     Public url As String
     Public timer As Date
-    Public image_hex_data As String
+    Public image_base64_data As String
 End Class

@@ -250,21 +250,21 @@ Partial Class HSTServer
     'Gets the number of music zones available to control.
     '**********************************************************************************************
 
-    Dim iReturn As Integer
+    Dim plugIndex As Integer
     Dim mp As MusicPlug
-    Dim plugCount As Integer
+    Dim zoneCount As Integer
     Dim sReturn As String
     Dim slist() As String
 
     Try
       ' parts(1) is the plug index passed to GetByIndex. If it is missing or unparsable, it
       ' becomes -1 and the empty reply is sent.
-      iReturn = Val(Command_Args.parts(1).Trim())
+      plugIndex = Val(Command_Args.parts(1).Trim())
     Catch ex As Exception
-      iReturn = -1
+      plugIndex = -1
     End Try
 
-    If iReturn < 0 Then
+    If plugIndex < 0 Then
       ' An empty zone reply carries a single space as the names field.
       Command_Args.sender.SendData(Command_Args.id & "|" & "0" & "| " & ChrW(2))
       Exit Sub
@@ -274,7 +274,7 @@ Partial Class HSTServer
     mp = Nothing
 
     Try
-      mp = MusicPlugs.GetByIndex(iReturn)
+      mp = MusicPlugs.GetByIndex(plugIndex)
     Catch ex As Exception
       mp.MZone = Nothing
     End Try
@@ -286,15 +286,15 @@ Partial Class HSTServer
 
     ' GET Music Count
     Try
-      plugCount = mp.MZone.GetZoneCount()
+      zoneCount = mp.MZone.GetZoneCount()
     Catch ex As Exception
-      plugCount = 0
+      zoneCount = 0
     End Try
 
-    If plugCount < 1 Then
+    If zoneCount < 1 Then
       ' When the zone count is below 1, the count is still sent back along with a blank names
       ' field.
-      Command_Args.sender.SendData(Command_Args.id & "|" & plugCount.ToString() & "| " & ChrW(2))
+      Command_Args.sender.SendData(Command_Args.id & "|" & zoneCount.ToString() & "| " & ChrW(2))
       Exit Sub
     End If
 
@@ -305,14 +305,14 @@ Partial Class HSTServer
     End Try
 
     If slist Is Nothing Then
-      Command_Args.sender.SendData(Command_Args.id & "|" & plugCount.ToString() & "| " & ChrW(2))
+      Command_Args.sender.SendData(Command_Args.id & "|" & zoneCount.ToString() & "| " & ChrW(2))
       Exit Sub
     End If
 
     ' Zone names are joined by "//", so {"Kitchen","Den"} gives "Kitchen//Den".
     sReturn = Join(slist, "//")
 
-    Command_Args.sender.SendData(Command_Args.id & "|" & plugCount.ToString() & "|" & sReturn & ChrW(2))
+    Command_Args.sender.SendData(Command_Args.id & "|" & zoneCount.ToString() & "|" & sReturn & ChrW(2))
 
   End Sub
 #End Region
