@@ -24,13 +24,8 @@ Public Class HSPI
     Public page_title As String
 
     Public Function Capabilities() As Integer
-        Dim iCaps As Integer
-
         ' Only the I/O capability bit is reported.
-        iCaps = CA_IO
-
-        Return iCaps
-
+        Return CA_IO
     End Function
 
     Public ReadOnly Property Name() As String
@@ -54,9 +49,7 @@ Public Class HSPI
     End Sub
 
     Public Function InterfaceStatus() As Short
-        Dim result As Short
-        result = 0
-        Return result
+        Return ERR_NONE
     End Function
 
     Public Function AccessLevel() As Short
@@ -111,11 +104,8 @@ Public Class HSPI
             If gBaseCode.ToUpper <> housecode.Trim.ToUpper Then Exit Sub
         End If
 
-        Dim dim_info As String
-        dim_info = ""
-
         ' The call is only logged; no command is carried out here.
-        WriteDebug(dim_info, "SetIOEx for " & _
+        WriteDebug("", "SetIOEx for " & _
                 housecode & devicecode & _
                 ", Cmd=" & command.ToString & _
                 ", Brt=" & brightness.ToString & _
@@ -308,7 +298,6 @@ Public Class HSPI
         ' We need to parse cond_str and determine the conditional state of the driver.
         ' Return TRUE if we are met, or FALSE if not.
 
-        Dim result As Boolean = False
         Dim cmd As String
 
         If (cond_str Is Nothing) Then Return False
@@ -339,7 +328,7 @@ Public Class HSPI
                 End If
         End Select
 
-        Return result
+        Return False
 
     End Function
 
@@ -906,7 +895,7 @@ Public Class HSPI
 
     Public Function PagePut(ByRef data As String) As String
 
-        Dim i As Short, sResult As String
+        Dim i As Short
 
         ' lPairs and tPair are read below as filled by this call.
         HTMLPublic.GetFormData(data, lPairs, tPair)
@@ -938,9 +927,7 @@ Public Class HSPI
         hs.saveinisetting("Settings", "Debug", gDebug.ToString, "velbeVan.ini")
         hs.saveinisetting("Settings", "DebugLevel", iDebug.ToString, "velbeVan.ini")
 
-        sResult = ""
-
-        PagePut = sResult
+        Return ""
 
     End Function
 

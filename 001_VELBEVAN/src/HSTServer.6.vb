@@ -114,31 +114,30 @@ Partial Class HSTServer
         End Try
         Command_Args.sRet = Command_Args.sRet & "|"
 
-        ' Going through Object makes the CT* members late-bound (Option Strict Off), so they are
+        ' The player is an Object, so the CT* members are late-bound (Option Strict Off) and
         ' looked up at run time. If the player object lacks one, the call throws and that field
         ' falls back to "-1" or "".
-        Dim oTmp As Object = Music.API
         '========================================================================
         Try
-            Command_Args.sRet = Command_Args.sRet & oTmp.CTDuration.ToString
+            Command_Args.sRet = Command_Args.sRet & Music.API.CTDuration.ToString
         Catch ex As Exception
             Command_Args.sRet = Command_Args.sRet & "-1"
         End Try
         Command_Args.sRet = Command_Args.sRet & "|"
         Try
-            Command_Args.sRet = Command_Args.sRet & oTmp.CTYear.ToString
+            Command_Args.sRet = Command_Args.sRet & Music.API.CTYear.ToString
         Catch ex As Exception
             Command_Args.sRet = Command_Args.sRet & "-1"
         End Try
         Command_Args.sRet = Command_Args.sRet & "|"
         Try
-            Command_Args.sRet = Command_Args.sRet & oTmp.CTRating.ToString
+            Command_Args.sRet = Command_Args.sRet & Music.API.CTRating.ToString
         Catch ex As Exception
             Command_Args.sRet = Command_Args.sRet & "-1"
         End Try
         Command_Args.sRet = Command_Args.sRet & "|"
         Try
-            Command_Args.sRet = Command_Args.sRet & oTmp.CTPLayedDate.ToString
+            Command_Args.sRet = Command_Args.sRet & Music.API.CTPLayedDate.ToString
         Catch ex As Exception
             ' A failed played date sends DateTime.MinValue in the current culture's format, not
             ' "-1". Clients must expect a date string here.
@@ -146,20 +145,20 @@ Partial Class HSTServer
         End Try
         Command_Args.sRet = Command_Args.sRet & "|"
         Try
-            Command_Args.sRet = Command_Args.sRet & oTmp.CTPlayedCount.ToString
+            Command_Args.sRet = Command_Args.sRet & Music.API.CTPlayedCount.ToString
         Catch ex As Exception
             Command_Args.sRet = Command_Args.sRet & "-1"
         End Try
         Command_Args.sRet = Command_Args.sRet & "|"
 
         Try
-            Command_Args.sRet = Command_Args.sRet & oTmp.CTSampleRate.ToString
+            Command_Args.sRet = Command_Args.sRet & Music.API.CTSampleRate.ToString
         Catch ex As Exception
             Command_Args.sRet = Command_Args.sRet & "-1"
         End Try
         Command_Args.sRet = Command_Args.sRet & "|"
         Try
-            Command_Args.sRet = Command_Args.sRet & oTmp.CTBitRate.ToString
+            Command_Args.sRet = Command_Args.sRet & Music.API.CTBitRate.ToString
         Catch ex As Exception
             Command_Args.sRet = Command_Args.sRet & "-1"
         End Try
@@ -167,7 +166,7 @@ Partial Class HSTServer
         Command_Args.sRet = Command_Args.sRet & "|"
         sTmp = ""
         Try
-            sTmp = oTmp.CTComment.ToString
+            sTmp = Music.API.CTComment.ToString
         Catch ex As Exception
             sTmp = ""
         End Try
@@ -178,7 +177,7 @@ Partial Class HSTServer
         Command_Args.sRet = Command_Args.sRet & sTmp & "|"
         sTmp = ""
         Try
-            sTmp = oTmp.CTLyrics.ToString
+            sTmp = Music.API.CTLyrics.ToString
         Catch ex As Exception
             sTmp = ""
         End Try
@@ -323,18 +322,17 @@ Partial Class HSTServer
             Exit Sub
         End If
         Command_Args.sRet = ""
-        Dim oTmp As Object = Music.API
         '========================================================================
         sTmp = ""
         Try
-            Command_Args.sRet = Command_Args.sRet & oTmp.CTDuration.ToString
+            Command_Args.sRet = Command_Args.sRet & Music.API.CTDuration.ToString
         Catch ex As Exception
             Command_Args.sRet = Command_Args.sRet & "-1"
         End Try
         Command_Args.sRet = Command_Args.sRet & "|"
         sTmp = ""
         Try
-            sTmp = oTmp.CTComment.ToString
+            sTmp = Music.API.CTComment.ToString
         Catch ex As Exception
             sTmp = ""
         End Try

@@ -97,11 +97,9 @@ Partial Class HSTServer
         Try
             Dim password As String = "YOUR_SHARED_KEY"
             aesCrypt = New AES(password)
-            Dim u As String = vals(0)
-            Dim up As String = vals(1)
 
-            username = aesCrypt.DecryptFromBase64(u)
-            userpass = aesCrypt.DecryptFromBase64(up)
+            username = aesCrypt.DecryptFromBase64(vals(0))
+            userpass = aesCrypt.DecryptFromBase64(vals(1))
 
             aesCrypt = Nothing
             bGoodPass = hs.WebValidateUser(username, userpass)
@@ -607,7 +605,7 @@ GotConvertedImage:
 
         version = GetVersionInfo(assemblylocation & "\VELBEVAN.dll")
 
-        Command_Args.sender.SendData(Command_Args.id & "|" & version & "|" & Application.ProductVersion().ToString & Chr(2))
+        Command_Args.sender.SendData(Command_Args.id & "|" & version & "|" & Application.ProductVersion() & Chr(2))
     End Sub
 
 End Class

@@ -361,8 +361,6 @@ Dialog_Check_Connection_Start:
 
             RemoveHandler UserConn.LineReceived, AddressOf OnLineReceived
 
-            Dim NewClientIPAddress As String = UserConn.ConnectionID.Address.ToString()
-
             If Not gShutDown Then
                 ' A "device:name" value is rewritten with both parts trimmed, e.g. " Kitchen :
                 ' iPad " becomes "Kitchen:iPad". Only the first two parts are kept, so "a:b:c"

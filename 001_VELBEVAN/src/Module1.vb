@@ -1648,8 +1648,7 @@ Module Module1
 #Region "Byte and String Conversions"
     Public Function StringToBytes(ByVal inString As String) As Byte()
         If String.IsNullOrEmpty(inString) Then Return Nothing
-        StringToBytes = Nothing
-        StringToBytes = System.Text.Encoding.UTF8.GetBytes(inString)
+        Return System.Text.Encoding.UTF8.GetBytes(inString)
     End Function
 #End Region
 

@@ -98,7 +98,7 @@ Friend Module Util
             Replacement = Match.Value
 
             'Chops off odd caracters and ensures no whitespace is left.
-            Replacement = Replacement.Trim(CType("<", Char)).Trim(CType(">", Char)).Trim()
+            Replacement = Replacement.Trim("<"c).Trim(">"c).Trim()
 
             'Replace the matched variable name in the XML string with the substituted value provided by the passed generator.
             ModXML = Replace(ModXML, Match.Value, ">" & Generator.HandleVar(Replacement) & "<", 1, 1)

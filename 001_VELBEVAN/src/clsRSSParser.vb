@@ -45,7 +45,6 @@ Public Class clsRSSParser
 
         Dim iCount As Integer
         Dim node As XmlNode
-        Dim nodes As XmlNodeList
         Dim LevelCount As Integer
 
 
