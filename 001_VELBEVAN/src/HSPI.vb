@@ -215,27 +215,27 @@ Public Class HSPI
         ' We want to be called back for various events
         Try
             ' Each registration has its own Try, so one failure does not stop the rest.
-            Call hs.RegisterEventCB(4, Me)
+            Call hs.RegisterEventCB(EV_TYPE_STATUS_CHANGE, Me)
         Catch ex As Exception
             WriteDebug("HSTouch Server Error", "Failed registration of STATUS CHANGE callback: " & ex.Message)
         End Try
         Try
-            Call hs.RegisterEventCB(64, Me)
+            Call hs.RegisterEventCB(EV_TYPE_STRING_CHANGE, Me)
         Catch ex As Exception
             WriteDebug("HSTouch Server Error", "Failed registration of STRING CHANGE callback: " & ex.Message)
         End Try
         Try
-            Call hs.RegisterEventCB(32, Me)
+            Call hs.RegisterEventCB(EV_TYPE_CONFIG_CHANGE, Me)
         Catch ex As Exception
             WriteDebug("HSTouch Server Error", "Failed registration of CONFIG CHANGE callback: " & ex.Message)
         End Try
         Try
-            Call hs.RegisterEventCB(256, Me)
+            Call hs.RegisterEventCB(EV_TYPE_CALLER_ID, Me)
         Catch ex As Exception
             WriteDebug("HSTouch Server Error", "Failed registration of CALLER-ID callback: " & ex.Message)
         End Try
         Try
-            Call hs.RegisterEventCB(1024, Me)
+            Call hs.RegisterEventCB(EV_TYPE_VALUE_CHANGE, Me)
         Catch ex As Exception
             WriteDebug("HSTouch Server Error", "Failed registration of VALUE CHANGE callback: " & ex.Message)
         End Try

@@ -355,15 +355,15 @@ Partial Friend Class HSTServer
                     ' Exclude the Z-Wave root device
                     If Command_Args.dv.dev_type_string <> "Z-Wave Root Device" Then
                         If Command_Args.sRet.Trim <> "" Then Command_Args.sRet += Chr(6)
-                        Command_Args.sRet += "1" & ETX
-                        Command_Args.sRet += Command_Args.dv.Name & ETX
-                        Command_Args.sRet += Command_Args.dv.Location & ETX
-                        Command_Args.sRet += Command_Args.dv.Location2 & ETX
-                        Command_Args.sRet += Command_Args.dv.Ref.ToString & ETX
-                        Command_Args.sRet += Command_Args.dv.hc & ETX
-                        Command_Args.sRet += Command_Args.dv.dc & ETX
-                        Command_Args.sRet += Command_Args.dv.can_dim.ToString & ETX
-                        Command_Args.sRet += Command_Args.dv.misc.ToString & ETX
+                        Command_Args.sRet += "1" & vbETX
+                        Command_Args.sRet += Command_Args.dv.Name & vbETX
+                        Command_Args.sRet += Command_Args.dv.Location & vbETX
+                        Command_Args.sRet += Command_Args.dv.Location2 & vbETX
+                        Command_Args.sRet += Command_Args.dv.Ref.ToString & vbETX
+                        Command_Args.sRet += Command_Args.dv.hc & vbETX
+                        Command_Args.sRet += Command_Args.dv.dc & vbETX
+                        Command_Args.sRet += Command_Args.dv.can_dim.ToString & vbETX
+                        Command_Args.sRet += Command_Args.dv.misc.ToString & vbETX
 
                         Try
                             ' The value is looked up by house code plus device code, as in "A" and
@@ -372,8 +372,8 @@ Partial Friend Class HSTServer
                         Catch ex As Exception
                             val = 0
                         End Try
-                        Command_Args.sRet += val.ToString & ETX
-                        Command_Args.sRet += Command_Args.dv.dev_type_string & ETX
+                        Command_Args.sRet += val.ToString & vbETX
+                        Command_Args.sRet += Command_Args.dv.dev_type_string & vbETX
                         ' The last field has no trailing ETX, so Chr(6) alone marks the next
                         ' record.
                         Command_Args.sRet += Command_Args.dv.[interface]
@@ -398,7 +398,7 @@ Partial Friend Class HSTServer
 
         If Not Status Is Nothing Then
             ' The status text is HTML-decoded before it is joined to the image file name with ETX.
-            Command_Args.sRet = System.Web.HttpUtility.HtmlDecode(Status.Status) & ETX & Status.ImageFile
+            Command_Args.sRet = System.Web.HttpUtility.HtmlDecode(Status.Status) & vbETX & Status.ImageFile
         Else
             Command_Args.sRet = "NOTHING"
         End If

@@ -77,9 +77,9 @@ Partial Friend Class HSTServer
                     sCurData = device.Ref.ToString & vbETX & HtmlDecode(Status.Status) & vbETX & sImg
 
                     sReply.Append(sCurData)
-                    ' Chr(4) follows every record, including the last one. An empty device list
+                    ' EOT follows every record, including the last one. An empty device list
                     ' gives an empty payload.
-                    sReply.Append(Chr(4))
+                    sReply.Append(vbEOT)
 
                 End If
 

@@ -140,7 +140,7 @@ Partial Friend Class HSTServer
                     Catch
                         capint = 0
                     End Try
-                    If (capint And 16) = 16 Then
+                    If (capint And CA_THERM) = CA_THERM Then
                         tempName = ""
                         Try
                             tempName = loopPlugin.Name

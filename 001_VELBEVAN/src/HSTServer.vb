@@ -174,7 +174,7 @@ Partial Friend Class HSTServer
                                 Caps = 0
                             End Try
 
-                            If (Caps And 32) = 32 Then
+                            If (Caps And CA_MUSIC) = CA_MUSIC Then
 
                                 Dim Music As Object
                                 Try

@@ -18,10 +18,9 @@ Friend Module Util
     Public Const EV_TYPE_VALUE_CHANGE As Integer = 1024 ' Generic: A device value has changed, useful for when a device is not status or value based like strings, thermostats and x10. Value based like others but that is far to recent to change all OVER again.
     Public Const EV_TYPE_GENERIC As Integer = 2 ^ 15
 
-    ' Control characters of the panel protocol: vbSTX ends every message, ETX separates fields.
+    ' Control characters of the panel protocol: vbSTX ends every message, vbETX separates fields.
     Public Const vbSTX As String = ChrW(2)
     Public Const vbETX As String = ChrW(3)
-    Public Const ETX As String = ChrW(3)
     Public Const vbEOT As String = ChrW(4)
     Public Const vbACK As String = ChrW(6)
     Public Const vbBEL As String = ChrW(7)
