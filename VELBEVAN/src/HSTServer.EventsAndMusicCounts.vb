@@ -195,8 +195,7 @@ Partial Class HSTServer
     '**********************************************************************************************
 
     Dim i As Integer
-    Dim mp As clsMusicAPIHold
-    Dim mzc As Object = Nothing
+    Dim MAPI As clsMusicAPIHold
     Dim sReturn As String
 
     If MusicAPIs Is Nothing Then
@@ -223,14 +222,14 @@ Partial Class HSTServer
       If MusicAPIs.Count >= 1 Then
         sReturn = ""
         For i = 0 To MusicAPIs.Count - 1
-          mp = MusicAPIs.GetByIndex(i)
-          If mp IsNot Nothing Then
+          MAPI = MusicAPIs.GetByIndex(i)
+          If MAPI IsNot Nothing Then
             If sReturn.Trim() = "" Then
               ' Each entry is APIName/PINum/APINum/PIName, and entries are joined by "|". For
               ' example, id 5 with one plug and two APIs gives "5|1|2|A/1/0/P|B/1/1/P".
-              sReturn = mp.APIName & "/" & mp.PINum.ToString() & "/" & mp.APINum & "/" & mp.PIName
+              sReturn = MAPI.APIName & "/" & MAPI.PINum.ToString() & "/" & MAPI.APINum & "/" & MAPI.PIName
             Else
-              sReturn = sReturn & "|" & mp.APIName & "/" & mp.PINum.ToString() & "/" & mp.APINum & "/" & mp.PIName
+              sReturn = sReturn & "|" & MAPI.APIName & "/" & MAPI.PINum.ToString() & "/" & MAPI.APINum & "/" & MAPI.PIName
             End If
           End If
         Next

@@ -386,14 +386,14 @@ DownloadImage:
                                 If sw.ElapsedMilliseconds > 10000 Then
                                     WriteDebug("HSTouch Server", "Downloading image file " & ImageName & " aborted, taking too much time.")
                                     wf.Cancel()
-                                    GoTo err2
+                                    GoTo DownloadEnded
                                 End If
                             End If
                         Loop
                     Catch ex As Exception
 
                     End Try
-err2:
+DownloadEnded:
                     If image_data Is Nothing Then
                         Command_Args.sRet = "NOTHING"
                         Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))

@@ -216,7 +216,7 @@ Partial Friend Class HSTServer
                     Dim newClientConnection As ClientConnection
 ' Removing an entry invalidates the enumerator, so the scan restarts from the top after each
 ' removal.
-Dialog_Check_Connection_Start:
+Check_Connection_Start:
                     SyncLock (ClientTable.SyncRoot)
                         For Each de As DictionaryEntry In ClientTable
                             newClientConnection = de.Value
@@ -232,7 +232,7 @@ Dialog_Check_Connection_Start:
                                 Try
                                     WriteDebug("", "Removing dead connection: " & newClientConnection.ConnectionKey.ToString)
                                     ClientTable.Remove(newClientConnection.ConnectionKey)
-                                    GoTo Dialog_Check_Connection_Start
+                                    GoTo Check_Connection_Start
                                 Catch ex As Exception
                                     Exit For
                                 End Try
